@@ -1,0 +1,56 @@
+Partial Class Form1
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents ToolStripSeparator1 As ToolStripSeparator
+    Friend WithEvents ImportFoldersToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ImportFilesToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ImportFromCSVToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ImportFromZIPToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ImportFromPSTToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents txtNonDocItemLimit As TextBox
+    Friend WithEvents Label34 As Label
+    Friend WithEvents chkImportKnownOnly As CheckBox
+    Friend WithEvents chkExportNRLs As CheckBox
+    Friend WithEvents TabControl3 As TabControl
+    Friend WithEvents TabPage1 As TabPage
+    Friend WithEvents chkWorkspaceReports As CheckBox
+    Friend WithEvents chkExportReport As CheckBox
+    Friend WithEvents TabPage2 As TabPage
+    Friend WithEvents Label33 As Label
+    Friend WithEvents txtWidth As TextBox
+    Friend WithEvents btnSelectLogo As Button
+    Friend WithEvents txtReportLogo As TextBox
+    Friend WithEvents Label32 As Label
+    Friend WithEvents TabPage3 As TabPage
+    Friend WithEvents btnTestReport As Button
+    Friend WithEvents btnSelectHighlightColour As Button
+    Friend WithEvents txtHighlightColour As TextBox
+    Friend WithEvents lblHighlightColour As Label
+    Friend WithEvents btnSelectPrimaryColour As Button
+    Friend WithEvents txtPrimaryColour As TextBox
+    Friend WithEvents lblPrimaryColour As Label
+    Friend WithEvents Label39 As Label
+    Friend WithEvents btnBrowseFonts As Button
+    Friend WithEvents nudFontSize As NumericUpDown
+    Friend WithEvents txtHTMLHeader As TextBox
+    Friend WithEvents lblFontPreview As Label
+    Friend WithEvents LinkLabel1 As LinkLabel
+    Friend WithEvents lblDateFormat As Label
+    Friend WithEvents txtExportFilenameDateFormat As TextBox
+    Friend WithEvents Label40 As Label
+    Friend WithEvents txtExportFilenameFormat As TextBox
+    Friend WithEvents cmsExportFilenameFormat As ContextMenuStrip
+    Friend WithEvents chkExportToZip As CheckBox
+    Friend WithEvents ToolStripSeparator4 As ToolStripSeparator
+    Friend WithEvents RefreshToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents FileToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents OpenConfigurationToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents SaveConfigurationToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents tabBatchImports As TabPage
+    Friend WithEvents btnBatchImportsClear As Button
+    Friend WithEvents btnBatchImportNow As Button
+    Friend WithEvents lvBatchImports As ListView
+    Friend WithEvents ToolStripSeparator5 As ToolStripSeparator
+    Friend WithEvents OpenCSVImportSettingsToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents SaveCSVImportSettingsToolStripMenuItem As ToolStripMenuItem
+End Class

@@ -39,7 +39,7 @@ Partial Public Class Form1
 
         ' An empty or relative root falls back to the export folder, so the Extra folder is always
         ' built under a rooted path.
-        If String.IsNullOrEmpty(wsrootpath) OrElse IO.Path.IsPathRooted(wsrootpath) = False Then
+        If String.IsNullOrEmpty(wsrootpath) OrElse System.IO.Path.IsPathRooted(wsrootpath) = False Then
             wsrootpath = txtExportTo.Text
         End If
 
@@ -74,7 +74,7 @@ Partial Public Class Form1
                                 returnvalue = returnvalue.Replace(match.Value, doc(fieldKey))
                             Else
                                 If is_attachment Then
-                                    Dim myExt As String = IO.Path.GetExtension(attachmentname)
+                                    Dim myExt As String = System.IO.Path.GetExtension(attachmentname)
                                     returnvalue = returnvalue.Replace(match.Value, myExt)
                                 Else
                                     returnvalue = returnvalue.Replace(match.Value, "")
@@ -92,7 +92,7 @@ Partial Public Class Form1
                             Else
                                 ' for attachments, comment is set to attachment name (otherwise it is blank). Therefore, if we wish to include comment field for attachments, we specify comment as parameter
                                 ' on entry. i.e. insert comment
-                                Dim myAttName As String = IO.Path.GetFileNameWithoutExtension(attachmentname)
+                                Dim myAttName As String = System.IO.Path.GetFileNameWithoutExtension(attachmentname)
                                 returnvalue = returnvalue.Replace(match.Value, $"Attch {myAttName}")
                                 ' The {extension} case reads this flag, so an attachment keeps its
                                 ' own extension only when {comment} or an unknown field comes
@@ -110,7 +110,7 @@ Partial Public Class Form1
                     If attachmentname = "" Then
                         returnvalue = returnvalue.Replace(match.Value, "")
                     Else
-                        Dim myAttName As String = IO.Path.GetFileNameWithoutExtension(attachmentname)
+                        Dim myAttName As String = System.IO.Path.GetFileNameWithoutExtension(attachmentname)
                         returnvalue = returnvalue.Replace(match.Value, $"Attch {myAttName}")
                         is_attachment = True
                     End If
@@ -128,8 +128,8 @@ Partial Public Class Form1
         ' ".docx" keeps 249 name characters plus ".docx". The nameOnly Substring cannot overrun,
         ' because nameOnly is at least 255 - ext.Length long.
         If returnvalue.Length >= 255 Then
-            Dim ext As String = IO.Path.GetExtension(returnvalue)
-            Dim nameOnly As String = IO.Path.GetFileNameWithoutExtension(returnvalue)
+            Dim ext As String = System.IO.Path.GetExtension(returnvalue)
+            Dim nameOnly As String = System.IO.Path.GetFileNameWithoutExtension(returnvalue)
             Dim allowedLength As Integer = 254 - ext.Length
             If (allowedLength > 0) Then
                 returnvalue = nameOnly.Substring(0, allowedLength).Trim + ext
@@ -161,7 +161,7 @@ Partial Public Class Form1
             ' check if path exceeds 260 characters
             If filePath.Length >= MaxFilePathLength Then
                 Dim extrafolder As String = Path.Combine(wsrootpath, "Extra", "")
-                Dim ext As String = IO.Path.GetExtension(returnvalue)
+                Dim ext As String = System.IO.Path.GetExtension(returnvalue)
                 ' Example: with a root of "C:\Export", extrafolder is "C:\Export\Extra" (15
                 ' characters). For ".docx" this gives 259-15-5-2 = 237, and the path is 15 + 1
                 ' separator + 237 + 5 = 258.
@@ -169,7 +169,7 @@ Partial Public Class Form1
 
                 'If path length becomes <= 260 this means we are moving the entire path into "\Extra" sub-folder
                 If allowedLength > 0 Then
-                    Dim nameOnly As String = IO.Path.GetFileNameWithoutExtension(returnvalue)
+                    Dim nameOnly As String = System.IO.Path.GetFileNameWithoutExtension(returnvalue)
                     Dim truncatedName As String = nameOnly.Substring(0, Math.Min(nameOnly.Length, allowedLength)).Trim()
                     filePath = Path.Combine(wsrootpath, "Extra", truncatedName & ext)
 
@@ -212,8 +212,8 @@ Partial Public Class Form1
         ' Patterns containing {document_number} or {version} get no numeric suffix. An existing
         ' file of that name is returned unchanged.
         If Not input.Contains("{document_number}") AndAlso Not input.Contains("{version}") Then
-            Dim ext As String = IO.Path.GetExtension(filePath)
-            Dim nameOnly As String = IO.Path.GetFileNameWithoutExtension(filePath)
+            Dim ext As String = System.IO.Path.GetExtension(filePath)
+            Dim nameOnly As String = System.IO.Path.GetFileNameWithoutExtension(filePath)
             Dim directoryName As String = Path.GetDirectoryName(filePath)
 
             'Append "_1", "_2" etc until the file doesn't exist

@@ -589,7 +589,7 @@ Partial Public Class Form1
                 ' row.
                 lasttoc = AllowedLevelValues.Value1
             Else
-                lasttoc = AllowedLevelValues.Value0
+                lasttoc = AllowedLevelValues.Value2
             End If
 
             ' Workspace report selected and we have a workspace report file, and the workspace depth has been reached then we want to create a workspace report

@@ -11,7 +11,6 @@ Imports Newtonsoft.Json
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Public Const SOFTWARE_REG_ENTRY As String = "Software\IXRIRIX Logic\MisaTor\"
 #Region "Export"
 
 #End Region
@@ -234,24 +233,24 @@ Partial Public Class Form1
                             Case "mymatters"
 
 
-                                WriteReportRow(reportfilename, AllowedLevelValues.Value3, "🛍️ " & userid)
+                                WriteReportRow(reportfilename, AllowedLevelValues.Value3, "🛍️ " & userid, "")
                                 ' The limit box text goes into the query string unchanged.
                                 Dim strRequestURI As String = "/libraries/" & libraryid & "/users/" & userid & "/my-matters/children?limit=" & txtNonDocItemLimit.Text.ToString
                                 ExportContainer(strRequestURI, tagstr)
                             Case "recentmatters"
 
-                                WriteReportRow(reportfilename, AllowedLevelValues.Value3, "🛍️ " & userid)
+                                WriteReportRow(reportfilename, AllowedLevelValues.Value3, "🛍️ " & userid, "")
                                 Dim strRequestURI As String = "/libraries/" & libraryid & "/recent-workspaces" & "?limit=" & txtNonDocItemLimit.Text.ToString
                                 ExportContainer(strRequestURI, tagstr)
                             Case "myfavorites"
 
 
-                                WriteReportRow(reportfilename, AllowedLevelValues.Value3, "️⭐ " & userid)
+                                WriteReportRow(reportfilename, AllowedLevelValues.Value3, "️⭐ " & userid, "")
                                 Dim strRequestURI As String = "/libraries/" & libraryid & "/my-favorites/children?limit=" & txtNonDocItemLimit.Text.ToString
                                 ExportContainer(strRequestURI, tagstr)
                             Case "subscriptions"
 
-                                WriteReportRow(reportfilename, AllowedLevelValues.Value3, "️🤵 " & userid)
+                                WriteReportRow(reportfilename, AllowedLevelValues.Value3, "️🤵 " & userid, "")
                                 Dim strRequestURI As String = "/libraries/" & libraryid & "/users/" & userid & "/my-matters/subscriptions"
                                 ' One GET lists the subscribed users, then each user's My Matters
                                 ' is exported. An empty "data" array exports nothing. On abort
@@ -273,7 +272,7 @@ Partial Public Class Form1
                             ' path.
                             Case "subscription"
 
-                                WriteReportRow(reportfilename, AllowedLevelValues.Value3, "️🤵 " & userid)
+                                WriteReportRow(reportfilename, AllowedLevelValues.Value3, "️🤵 " & userid, "")
                                 Dim strRequestURI As String = "/libraries/" & libraryid & "/users/" & tagstr & "/my-matters/children?limit=" & txtNonDocItemLimit.Text.ToString
                                 ExportContainer(strRequestURI, "subscription")
 

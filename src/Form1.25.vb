@@ -327,7 +327,7 @@ Partial Public Class Form1
 
         Dim libid As String = folderid.Split("!")(0)
 
-        Dim fi As New IO.FileInfo(filepath)
+        Dim fi As New System.IO.FileInfo(filepath)
         Dim fileext As String
         Dim url As String
         Dim bolDuplicate As Boolean = False
@@ -430,7 +430,7 @@ Partial Public Class Form1
 
         Dim libid As String = folderid.Split("!")(0)
 
-        Dim fi As New IO.FileInfo(filepath)
+        Dim fi As New System.IO.FileInfo(filepath)
         Dim fileext As String
         Dim url As String
         Dim bolDuplicate As Boolean = False

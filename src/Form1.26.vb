@@ -1004,7 +1004,7 @@ Partial Public Class Form1
                                                 ' the request fails.
                                                 httprequest.AllowWriteStreamBuffering = False
                                                 httprequest.AllowReadStreamBuffering = False
-                                                httprequest.Timeout = Timeout.Infinite
+                                                httprequest.Timeout = System.Threading.Timeout.Infinite
 
                                                 Dim strm As FileStream
                                                 Dim filelength As Long
@@ -1048,8 +1048,8 @@ Partial Public Class Form1
 
                                                     Using requestStream As Stream = httprequest.GetRequestStream()
 
-                                                        requestStream.WriteTimeout = Timeout.Infinite
-                                                        requestStream.ReadTimeout = Timeout.Infinite
+                                                        requestStream.WriteTimeout = System.Threading.Timeout.Infinite
+                                                        requestStream.ReadTimeout = System.Threading.Timeout.Infinite
 
                                                         Dim msgbytes() As Byte = enc.GetBytes(stringbuilder.ToString)
 

@@ -6,7 +6,7 @@ Imports Microsoft.Win32
 Partial Public Class Form1
 	Inherits System.Windows.Forms.Form
 
-	Private WithEvents tmrProgress As System.Windows.Forms.Timer
+	Private WithEvents tmrProgress As New System.Windows.Forms.Timer With {.Interval = 1000}
 
 #Region "Import"
 

@@ -242,7 +242,7 @@ Partial Public Class Form1
                                         Call ReportBadCSVRow(values, iRowCounter, badReason, rawLine, bolTest, iFilePathAndNameIndex)
                                     Else
 
-                                        Dim result As Object = ProcessCSVRow(values, iFilePathAndNameIndex, iFolderMetadataIndex, bolTest,,,, CSVTypeFieldNumber)
+                                        Dim result As Object = ProcessCSVRow(values, iFilePathAndNameIndex, iFolderMetadataIndex, bolTest, 0, 0, 0, CSVTypeFieldNumber)
                                         ' csvRowFailed and csvRowFailReason are set through
                                         ' MarkCSVRowFailed. A row failed here counts once in
                                         ' totalfailedimportededdocs and, outside test runs, is

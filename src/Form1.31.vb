@@ -288,7 +288,7 @@ Partial Public Class Form1
                             Next
 
                             'add the files in the directory to the newly create folder
-                            ImportFolder(extendeddocfilepath, lastfolderid, "folder", lastresponse("name"))
+                            Me.ImportFolder(extendeddocfilepath, lastfolderid, "folder", lastresponse("name"))
 
                         End If
                     Else
@@ -551,11 +551,11 @@ Partial Public Class Form1
                                 ' culture, so ambiguous day/month values depend on that setting.
                                 ' The output is round-trip ISO 8601 with the local offset.
                                 If IsDate(rowmetadata("createdate")) Then
-                                    objMetadata.Add("file_create_date", Convert.ToDateTime(rowmetadata("createdate")).ToString("yyyy-MM-ddTHH:mm:ss.fffffffzzz"))
+                                    objMetadata.Add("file_create_date", System.Convert.ToDateTime(rowmetadata("createdate")).ToString("yyyy-MM-ddTHH:mm:ss.fffffffzzz"))
                                     ' create_date and edit_date are only sent for supervised
                                     ' imports, while the file dates are always sent when they
                                     ' parse.
-                                    If chkSupervisedImport.Checked Then objMetadata.Add("create_date", Convert.ToDateTime(rowmetadata("createdate")).ToString("yyyy-MM-ddTHH:mm:ss.fffffffzzz"))
+                                    If chkSupervisedImport.Checked Then objMetadata.Add("create_date", System.Convert.ToDateTime(rowmetadata("createdate")).ToString("yyyy-MM-ddTHH:mm:ss.fffffffzzz"))
                                 Else
                                     ' A bad date is only reported. The field is left out and the
                                     ' row still imports.
@@ -567,8 +567,8 @@ Partial Public Class Form1
 
                             If rowmetadata.ContainsKey("editdate") Then
                                 If IsDate(rowmetadata("editdate")) Then
-                                    objMetadata.Add("file_edit_date", Convert.ToDateTime(rowmetadata("editdate")).ToString("yyyy-MM-ddTHH:mm:ss.fffffffzzz"))
-                                    If chkSupervisedImport.Checked Then objMetadata.Add("edit_date", Convert.ToDateTime(rowmetadata("editdate")).ToString("yyyy-MM-ddTHH:mm:ss.fffffffzzz"))
+                                    objMetadata.Add("file_edit_date", System.Convert.ToDateTime(rowmetadata("editdate")).ToString("yyyy-MM-ddTHH:mm:ss.fffffffzzz"))
+                                    If chkSupervisedImport.Checked Then objMetadata.Add("edit_date", System.Convert.ToDateTime(rowmetadata("editdate")).ToString("yyyy-MM-ddTHH:mm:ss.fffffffzzz"))
                                 Else
                                     lviDocProgress = lvProgress.Items.Add("Invalid edit date format detected " & rowmetadata("editdate"))
                                     lviDocProgress.ForeColor = Color.Red

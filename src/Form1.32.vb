@@ -25,7 +25,7 @@ Partial Public Class Form1
 
     End Function
 
-    Private Function CheckForVariablesInFolderPath(ByVal sFolderPath As String, ByVal ws) As String
+    Private Function CheckForVariablesInFolderPath(ByVal sFolderPath As String, ByVal ws As Object) As String
 
         'Function: CheckForVariablesInFolderPath
         'Description: Checks for any variables (%XX) in the given filepath and replaces them with values from the metadata.
@@ -152,7 +152,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Function CSVImportDoc(ByVal importfullpath As String, ByVal parentfolder, ByVal folderpath As String, ByVal importfilename As String, ByVal newdocprofile As Dictionary(Of String, String), ByVal versionimporttype As Integer, ByVal docnum As Integer, ByVal version As Integer)
+    Private Function CSVImportDoc(ByVal importfullpath As String, ByVal parentfolder As Object, ByVal folderpath As String, ByVal importfilename As String, ByVal newdocprofile As Dictionary(Of String, String), ByVal versionimporttype As Integer, ByVal docnum As Integer, ByVal version As Integer)
 
         'Function: CSVImportDoc
         'Description: Imports the given file into the given workspace.
@@ -193,7 +193,7 @@ Partial Public Class Form1
                 ' RemoveEmptyEntries drops empty parts, so "" or "\\" gives length 0 and the row
                 ' fails before any folder call. Parts made only of spaces survive the split, and
                 ' the loop skips them without advancing i.
-                parentfoldername = folderpath.Split("\", StringSplitOptions.RemoveEmptyEntries)
+                parentfoldername = folderpath.Split({"\"c}, StringSplitOptions.RemoveEmptyEntries)
 
                 If parentfoldername.Length = 0 Then
                     objItem = lvProgress.Items.Add("No target folder resolved for this row - set a Workspace Folder or check the folder mapping options")

@@ -602,7 +602,7 @@ Partial Public Class Form1
         End Try
 
         ' Sanitise the file name
-        Dim invalidChars() As Char = IO.Path.GetInvalidFileNameChars()
+        Dim invalidChars() As Char = System.IO.Path.GetInvalidFileNameChars()
         For Each invalidChar As Char In invalidChars
             strSubject = strSubject.Replace(invalidChar, "")
         Next
@@ -613,7 +613,7 @@ Partial Public Class Form1
         ' format, keeping the temp path short. Items with the same subject share a path; that
         ' holds only because each file is deleted before the next item is saved.
         If strSubject = "" OrElse strSubject.Length > 150 Then strSubject = Guid.NewGuid.ToString("N")
-        Return IO.Path.Combine(IO.Path.GetTempPath(), strSubject & ".msg")
+        Return System.IO.Path.Combine(System.IO.Path.GetTempPath(), strSubject & ".msg")
     End Function
 
 

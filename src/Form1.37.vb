@@ -160,7 +160,7 @@ Partial Public Class Form1
             WriteReportRow(strReportPath, AllowedLevelValues.Value4, "</OL>", "", "", "")
         End While
         WriteReportEnd(strReportPath)
-        If IO.File.Exists(strReportPath) Then
+        If System.IO.File.Exists(strReportPath) Then
             Dim psi As New ProcessStartInfo(strReportPath)
             psi.UseShellExecute = True
             Process.Start(psi)
@@ -186,14 +186,14 @@ Partial Public Class Form1
 
             ElseIf hexCode.Length = 6 Then
 
-                Return System.Drawing.Color.FromArgb(Integer.Parse(hexCode.Substring(0, 2), Globalization.NumberStyles.HexNumber),
-                  Integer.Parse(hexCode.Substring(2, 2), Globalization.NumberStyles.HexNumber),
-                  Integer.Parse(hexCode.Substring(4, 2), Globalization.NumberStyles.HexNumber))
+                Return System.Drawing.Color.FromArgb(Integer.Parse(hexCode.Substring(0, 2), System.Globalization.NumberStyles.HexNumber),
+                  Integer.Parse(hexCode.Substring(2, 2), System.Globalization.NumberStyles.HexNumber),
+                  Integer.Parse(hexCode.Substring(4, 2), System.Globalization.NumberStyles.HexNumber))
             Else
-                Return System.Drawing.Color.FromArgb(Integer.Parse(hexCode.Substring(0, 2), Globalization.NumberStyles.HexNumber),
-                  Integer.Parse(hexCode.Substring(2, 2), Globalization.NumberStyles.HexNumber),
-                  Integer.Parse(hexCode.Substring(4, 2), Globalization.NumberStyles.HexNumber),
-                  Integer.Parse(hexCode.Substring(6, 2), Globalization.NumberStyles.HexNumber))
+                Return System.Drawing.Color.FromArgb(Integer.Parse(hexCode.Substring(0, 2), System.Globalization.NumberStyles.HexNumber),
+                  Integer.Parse(hexCode.Substring(2, 2), System.Globalization.NumberStyles.HexNumber),
+                  Integer.Parse(hexCode.Substring(4, 2), System.Globalization.NumberStyles.HexNumber),
+                  Integer.Parse(hexCode.Substring(6, 2), System.Globalization.NumberStyles.HexNumber))
             End If
         Catch ex As Exception
         End Try

@@ -22,7 +22,6 @@ Imports SharpCompress.Writers.Zip
 
 #End Region
 
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 

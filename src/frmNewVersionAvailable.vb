@@ -1,4 +1,11 @@
 Public Class frmNewVersionAvailable
+    Public Property CurrentVersion As String
+    Public Property LatestVersion As String
+
+    Private Sub frmNewVersionAvailable_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Me.Text = "Application Messages - version " & LatestVersion & " is available, this is version " & CurrentVersion
+    End Sub
+
     Private Sub btnOK_Click(sender As Object, e As EventArgs) Handles btnOK.Click
         Me.Hide()
     End Sub

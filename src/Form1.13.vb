@@ -98,7 +98,7 @@ Partial Public Class Form1
 
                 Dim js As New JavaScriptSerializer()
                 ' JSON objects come back as dictionaries, which lets callers index results by key.
-                ReturnData = js.Deserialize(Of Object)(responseText)
+                ReturnData = AsJsonArrays(js.Deserialize(Of Object)(responseText))
 
                 ' A successful call pushes the token expiry forward by token_expires_seconds from
                 ' now.

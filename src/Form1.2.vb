@@ -14,7 +14,7 @@ Imports MisaTor.CyneRoLibrary.Import
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs)
+    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim ucreg As Microsoft.Win32.RegistryKey
         Dim serverURL As String = ""
         Dim serverURLHistory As String = ""
@@ -270,7 +270,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Form1_Shown(sender As Object, e As EventArgs)
+    Private Sub Form1_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
         Dim ucreg As Microsoft.Win32.RegistryKey = Nothing
 
         Dim previous = Cursor.Current

@@ -479,7 +479,7 @@ Partial Public Class Form1
 		Logout()
 	End Sub
 
-	Private Sub Form1_Closing(sender As Object, e As CancelEventArgs)
+	Private Sub Form1_Closing(sender As Object, e As CancelEventArgs) Handles MyBase.Closing
 
 		' Entries are joined with "|", so a stored URL or user ID that contains "|" looks the same
 		' as two entries.

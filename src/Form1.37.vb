@@ -413,7 +413,7 @@ Partial Public Class Form1
         ImportFromZIP(selectedNode, True)
 
     End Sub
-    Private Sub ImportFromPSTToolStripMenuItem1_Click(sender As Object, e As EventArgs)
+    Private Sub ImportFromPSTToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles ImportFromPSTToolStripMenuItem1.Click
         Dim selectedNode As TreeNode = tvSearch.SelectedNode
 
         ImportFromPST(selectedNode, True)

@@ -409,7 +409,7 @@ Partial Public Class Form1
     Private Sub btnBatchImportsClear_Click(sender As Object, e As EventArgs) Handles btnBatchImportsClear.Click
         lvBatchImports.Items.Clear()
     End Sub
-    Private Sub ExitToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub ExitToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ExitToolStripMenuItem.Click
         Try
             bolProcessing = False
             Dim rkey As Microsoft.Win32.RegistryKey
@@ -439,7 +439,7 @@ Partial Public Class Form1
         End Using
     End Sub
 
-    Private Sub SaveCSVImportSettingsAndAddToBatchImportToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub SaveCSVImportSettingsAndAddToBatchImportToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SaveCSVImportSettingsAndAddToBatchImportToolStripMenuItem.Click
         Using sfd As New SaveFileDialog()
             sfd.Filter = "Config files (*.cfg)|*.cfg|All files (*.*)|*.*"
             sfd.DefaultExt = "cfg"
@@ -509,7 +509,7 @@ Partial Public Class Form1
         Return "All"
     End Function
 
-    Private Sub SaveZIPImportSettingsToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub SaveZIPImportSettingsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SaveZIPImportSettingsToolStripMenuItem.Click
         Using sfd As New SaveFileDialog()
             sfd.Filter = "Config files (*.cfg)|*.cfg|All files (*.*)|*.*"
             sfd.DefaultExt = "cfg"
@@ -522,7 +522,7 @@ Partial Public Class Form1
         End Using
     End Sub
 
-    Private Sub OpenZIPImportSettingsToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub OpenZIPImportSettingsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles OpenZIPImportSettingsToolStripMenuItem.Click
         Using ofd As New OpenFileDialog()
             ofd.Filter = "Config files (*.cfg)|*.cfg|All files (*.*)|*.*"
             ofd.DefaultExt = "cfg"

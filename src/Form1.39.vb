@@ -107,7 +107,7 @@ Partial Public Class Form1
     End Sub
 
 
-    Private Sub SaveZipImportSettingsAndAddtoBatchImportToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub SaveZipImportSettingsAndAddtoBatchImportToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SaveZipImportSettingsAndAddtoBatchImportToolStripMenuItem.Click
         Using sfd As New SaveFileDialog()
             sfd.Filter = "Config files (*.cfg)|*.cfg|All files (*.*)|*.*"
             sfd.DefaultExt = "cfg"
@@ -163,7 +163,7 @@ Partial Public Class Form1
         ImportFromHereToolStripMenuItem_Click(Nothing, EventArgs.Empty)
     End Sub
 
-    Private Sub RemoveEntryToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub RemoveEntryToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles RemoveEntryToolStripMenuItem.Click
         For Each item As ListViewItem In lvBatchImports.SelectedItems
             lvBatchImports.Items.Remove(item)
         Next
@@ -180,7 +180,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub cmsBatchImport_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs)
+    Private Sub cmsBatchImport_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles cmsBatchImport.Opening
         ' Without a selected row there is nothing for the menu to act on.
         If lvBatchImports.SelectedItems.Count = 0 Then e.Cancel = True
     End Sub
@@ -240,7 +240,7 @@ Partial Public Class Form1
         _batchDragItem = Nothing
     End Sub
 
-    Private Sub ImportFoldersAddToBatchImportToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub ImportFoldersAddToBatchImportToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ImportFoldersAddToBatchImportToolStripMenuItem.Click
         If tvMyMatters.SelectedNode Is Nothing Then
             MessageBox.Show("Please select a Workspace, folder or tab to import into first")
             Exit Sub

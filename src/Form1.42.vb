@@ -24,6 +24,22 @@ Partial Public Class Form1
         Return dict(key)
     End Function
 
+    ''' <summary>
+    ''' JSON arrays as arrays, as the serializer gives them on .NET Framework; Mono's gives an
+    ''' ArrayList, which has no Length.
+    ''' </summary>
+    Private Function AsJsonArrays(ByVal json As Object) As Object
+        Dim dict = TryCast(json, IDictionary(Of String, Object))
+        If dict IsNot Nothing Then
+            For Each key In dict.Keys.ToList()
+                dict(key) = AsJsonArrays(dict(key))
+            Next
+        ElseIf TypeOf json Is ArrayList Then
+            Return CType(json, ArrayList).Cast(Of Object).Select(Function(x) AsJsonArrays(x)).ToArray()
+        End If
+        Return json
+    End Function
+
     ''' <summary>Reads one of the program's settings under HKCU, or the default when it is not there.</summary>
     Private Function GetRegSetting(ByVal name As String, ByVal defaultvalue As String) As String
         Using regKey = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY)

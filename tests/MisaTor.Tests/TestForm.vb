@@ -39,6 +39,17 @@ Public Class TestForm
         Next
     End Sub
 
+    ''' <summary>Signs in as the Connect button does, with the iManage user and password option or OAuth.</summary>
+    Public Sub Connect(server As WorkServer, Optional user As String = "jsmith", Optional password As String = "secret1", Optional iManage As Boolean = True)
+        Form.txtServerURL.Text = server.Url
+        Form.rbiManage.Checked = iManage
+        Form.rbOAuth.Checked = Not iManage
+        Form.txtiManageUserID.Text = user
+        Form.txtiManagePassword.Text = password
+        Form.btnConnect.PerformClick()
+        Application.DoEvents()
+    End Sub
+
     Public Function [Call](name As String, ParamArray args As Object()) As Object
         Dim m = GetType(MisaTor.Form1).GetMethods(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).
             First(Function(x) x.Name = name AndAlso x.GetParameters().Length >= args.Length)

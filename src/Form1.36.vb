@@ -502,10 +502,6 @@ Partial Public Class Form1
                             fileProps.Add("class", cbEmailDocClass.Text)
                             importSuccess = ImportFile(importPath, strImportFolderID, "folder", strImportFolderName, strStatusCode, "pst", objImportResult, 0, 0, 0, fileProps, "")
 
-                            If importSuccess Then
-                                totalimporteddocs += 1
-                            End If
-
                             ' totalimporteddocs is the total for the whole run across all folders,
                             ' not for this folder. Exit For leaves only this folder's item loop;
                             ' subfolders are still visited because bolProcessing stays True.

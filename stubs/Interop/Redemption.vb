@@ -214,7 +214,18 @@ Namespace Redemption
 
         Private Function Header(name As String) As String
             Dim value As String = Nothing
-            Return If(_headers.TryGetValue(name, value), value, Nothing)
+            Return If(_headers.TryGetValue(name, value), Decode(value), Nothing)
+        End Function
+
+        ''' <summary>Decodes RFC 2047 encoded words (=?charset?B?...?= or =?charset?Q?...?=), as mail programs write headers that are not plain ASCII.</summary>
+        Private Shared Function Decode(value As String) As String
+            Return Regex.Replace(Regex.Replace(value, "(\?=)\s+(?==\?)", "$1"), "=\?([^?]+)\?([BbQq])\?([^?]*)\?=",
+                Function(m)
+                    Dim text = m.Groups(3).Value
+                    Dim bytes = If(m.Groups(2).Value.ToUpperInvariant() = "B", Convert.FromBase64String(text),
+                                   System.Text.Encoding.GetEncoding(28591).GetBytes(Regex.Replace(text.Replace("_", " "), "=([0-9A-Fa-f]{2})", Function(h) ChrW(Convert.ToInt32(h.Groups(1).Value, 16)))))
+                    Return System.Text.Encoding.GetEncoding(m.Groups(1).Value).GetString(bytes)
+                End Function)
         End Function
 
         Public ReadOnly Property Subject As String

@@ -44,7 +44,7 @@ Namespace iManage.Work.Tools.Host
 
         Public Sub New(serverUrl As String, clientId As String)
             _server = serverUrl.TrimEnd("/"c)
-            _clientId = clientId
+            _clientId = If(clientId, "")
         End Sub
 
         Public ReadOnly Property Connected As Boolean Implements IWHostSession2.Connected

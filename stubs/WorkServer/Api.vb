@@ -30,7 +30,7 @@ Public Module Api
         R("GET", "libraries/{lib}/classes/{cls}/subclasses", Function(q, v) Data(New JArray(Strs(One(Seed("classes"), v("cls"))("subclasses")).
                                                           Select(Function(x) New JObject From {{"id", x}, {"parent", v("cls").ToUpperInvariant()}, {"database", v("lib")}}))))
         R("GET", "libraries/{lib}/users", Function(q, v) Data(Lookup(Seed("users"), q, AddressOf UserView, v("lib"))))
-        R("GET", "libraries/{lib}/users/{uid}/role", Function(q, v) Data(New JObject From {{"user_id", UserOf(v("uid"))("id")}, {"role_alias", S(UserOf(v("uid")), "role")}, {"database", v("lib")}}))
+        R("GET", "libraries/{lib}/users/{uid}/role", Function(q, v) Resp.Json(New JObject From {{"user_id", UserOf(v("uid"))("id")}, {"role_alias", S(UserOf(v("uid")), "role")}, {"database", v("lib")}}))
         R("GET", "libraries/{lib}/roles/{role}", AddressOf RoleGet)
         R("GET", "libraries/{lib}/users/{uid}/groups", AddressOf UserGroups)
         R("GET", "libraries/{lib}/groups/{grp}/members", Function(q, v) Data(New JArray(Strs(One(Seed("groups"), v("grp"))("members")).

@@ -106,7 +106,7 @@ Partial Public Class Form1
 					' tree.
 					If bolAborted Then
 						bolProcessing = False
-						Return
+						Exit Try
 					End If
 
 					' An empty response ends paging. An error is reported only when LastRestError
@@ -231,7 +231,7 @@ Partial Public Class Form1
 								objJSON = RestCall(strEndPoint, "GET", bolAborted, "", 1, False, "SearchWorkspacesCursor")
 								If bolAborted Then
 									bolProcessing = False
-									Return
+									Exit Try
 								End If
 
 								If objJSON Is Nothing Then

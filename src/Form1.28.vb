@@ -224,14 +224,14 @@ Partial Public Class Form1
                 txtSearchField3.Text = ""
                 txtCSVFile.Text = ""
                 theSearch = markedListItem.Text
-                ' Search text has the form key=value,key=value,... The first pair gives the
+                ' Search text has the form key=value~key=value~... The first pair gives the
                 ' database and the second fills txtCSVFile. Each later pair fills a search slot.
-                ' For example, "db=D1,x=F,name_or_description=*memo*,custom1=A" gives database D1,
+                ' For example, "db=D1~x=F~name_or_description=*memo*~custom1=A" gives database D1,
                 ' file F, search text "memo", and slot 1 with the caption containing "(custom1)"
-                ' and the value A. Text is only taken up to the next "=" in a pair, and a comma
+                ' and the value A. Text is only taken up to the next "=" in a pair, and a "~"
                 ' inside a value starts a new pair.
-                If theSearch.Contains(",") Then
-                    theFields = theSearch.Split(",")
+                If theSearch.Contains("~") Then
+                    theFields = theSearch.Split("~")
                     cbxDatabases.Text = theFields(0).Split("=")(1)
                     theSearchField = theFields(1).Split("=")(1)
                     txtCSVFile.Text = theSearchField

@@ -243,8 +243,8 @@ Partial Public Class Form1
                                             bolImportStatus = ImportFile(strFullFileName, folderid, foldertype, foldername, strStatusCode, "normal", objParentFolder, 0, 0, 0, Nothing, "")
                                             'If there are more than 10 docs imported and no license then stop and show a notice that only 10 docs will be imported
                                             If bolImportStatus = True Then
-                                                totalimporteddocs += 1
-                                                ' Counts successful imports across the whole run.
+                                                ' ImportFile has counted the import in
+                                                ' totalimporteddocs, the count of the whole run.
                                                 ' Reaching doclimitimport without either licence
                                                 ' leaves both the retry loop and the file loop.
                                                 If totalimporteddocs >= doclimitimport And bolLicensedImport = False And bolLicensedImportPro = False Then

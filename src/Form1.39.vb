@@ -277,8 +277,8 @@ Partial Public Class Form1
             .SourceDirs = srcDirs
         }
 
-        'add to import batch
-        Dim strSelectedNodeFullPath As String = GetFolderPath(entry.TargetId)
+        'add to import batch; a workspace has no folder path, so its name is shown, as ImportHere does
+        Dim strSelectedNodeFullPath As String = If(TargetType = "workspace", entry.TargetName, GetFolderPath(entry.TargetId))
 
         Dim dirList As List(Of String) = srcDirs.ToList
         Dim DirString As String

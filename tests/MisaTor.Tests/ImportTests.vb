@@ -20,6 +20,7 @@ Public Class ImportTests
     ''' <summary>A new local folder holding the files given as "relative path", "content" pairs.</summary>
     Private Shared Function LocalTree(ParamArray files As String()) As String
         Dim dir = Path.Combine(Path.GetTempPath(), "Import " & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(dir)
         For i = 0 To files.Length - 1 Step 2
             Dim f = Path.Combine(dir, files(i))
             Directory.CreateDirectory(Path.GetDirectoryName(f))
@@ -41,12 +42,18 @@ Public Class ImportTests
         Return CBool(t.Call("ImportFile", file, folder, "folder", "", "", "normal", Nothing, 0, 0, 0))
     End Function
 
-    Private Shared Function Children(server As WorkServer, kind As String, id As String) As List(Of JToken)
-        Return server.Get("/libraries/ACTIVE/" & kind & "/" & id & "/children")("data").ToList()
+    Private Shared Function Items(server As WorkServer, id As String) As IEnumerable(Of JToken)
+        Return server.Get("/libraries/ACTIVE/folders/" & id & "/children")("data")
     End Function
 
-    Private Shared Function Named(items As List(Of JToken), name As String) As JToken
-        Return items.Single(Function(x) x("name").ToString() = name)
+    ''' <summary>Follows the names down from a workspace or folder on the server to the item of the last one.</summary>
+    Private Shared Function Walk(server As WorkServer, id As String, ParamArray names As String()) As JToken
+        Dim item As JToken = Nothing
+        For Each n In names
+            item = Items(server, id).Single(Function(x) x("name").ToString() = n)
+            id = item("id").ToString()
+        Next
+        Return item
     End Function
 
     Private Shared Function Content(server As WorkServer, doc As JToken) As String
@@ -61,12 +68,10 @@ Public Class ImportTests
         Dim dir = LocalTree("a.txt", "alpha", "b.pdf", "%PDF-1.4 beta", "Sub/c.txt", "gamma")
         Using server As New WorkServer(), t = Ready(server)
             ImportFolders(t, "ACTIVE!100", "workspace", "Acme Corp - General advice", dir)
-            Dim top = Children(server, "folders", Named(Children(server, "workspaces", "ACTIVE!100"), Path.GetFileName(dir))("id").ToString())
-            Dim a = Named(top, "a")
+            Dim top = Path.GetFileName(dir), a = Walk(server, "ACTIVE!100", top, "a"), b = Walk(server, "ACTIVE!100", top, "b")
             Assert.Equal({"ANSI", "DOC", "JSMITH", "JSMITH", "1000", "alpha"}, {a("type"), a("class"), a("author"), a("operator"), a("custom1"), Content(server, a)}.Select(Function(x) x.ToString()))
-            Assert.Equal("ACROBAT", Named(top, "b")("type").ToString())
-            Assert.Equal("%PDF-1.4 beta", Content(server, Named(top, "b")))
-            Assert.Equal("gamma", Content(server, Named(Children(server, "folders", Named(top, "Sub")("id").ToString()), "c")))
+            Assert.Equal({"ACROBAT", "%PDF-1.4 beta"}, {b("type").ToString(), Content(server, b)})
+            Assert.Equal("gamma", Content(server, Walk(server, "ACTIVE!100", top, "Sub", "c")))
             Assert.True(File.Exists(Path.Combine(dir, "a.txt")))
         End Using
     End Sub
@@ -79,7 +84,7 @@ Public Class ImportTests
             Assert.True(ImportFile(t, Path.Combine(dir, "one.txt"), "ACTIVE!102"))
             Assert.True(ImportFile(t, Path.Combine(dir, "two.txt"), "ACTIVE!102"))
             Assert.Empty(Directory.GetFiles(dir))
-            Assert.Equal("second", Content(server, Named(Children(server, "folders", "ACTIVE!102"), "two")))
+            Assert.Equal("second", Content(server, Walk(server, "ACTIVE!102", "two")))
         End Using
     End Sub
 
@@ -90,7 +95,7 @@ Public Class ImportTests
             t.Form.chkCheckForDuplicates.Checked = True
             Assert.True(ImportFile(t, file, "ACTIVE!102"))
             Assert.False(ImportFile(t, file, "ACTIVE!102"))
-            Assert.Single(Children(server, "folders", "ACTIVE!102").Where(Function(x) x("name").ToString() = "memo"))
+            Assert.Single(Items(server, "ACTIVE!102").Where(Function(x) x("name").ToString() = "memo"))
             Assert.Equal(1, t.Field("totalduplicatedocs"))
         End Using
     End Sub
@@ -104,7 +109,7 @@ Public Class ImportTests
             Assert.Empty(server.Get("/libraries/ACTIVE/types?app_extension=xyz")("data"))
             t.Form.chkImportKnownOnly.Checked = False
             Assert.True(ImportFile(t, file, "ACTIVE!102"))
-            Assert.Equal("XYZ", Named(Children(server, "folders", "ACTIVE!102"), "data")("type").ToString())
+            Assert.Equal("XYZ", Walk(server, "ACTIVE!102", "data")("type").ToString())
         End Using
     End Sub
 
@@ -113,8 +118,7 @@ Public Class ImportTests
         Dim dir = LocalTree(Enumerable.Range(1, 11).SelectMany(Function(i) {"f" & i & ".txt", "text " & i}).ToArray())
         Using server As New WorkServer(), t = Ready(server)
             ImportFolders(t, "ACTIVE!103", "folder", "Documents", dir)
-            Dim fld = Named(Children(server, "folders", "ACTIVE!103"), Path.GetFileName(dir))
-            Assert.Equal(10, Children(server, "folders", fld("id").ToString()).Count)
+            Assert.Equal(10, Items(server, Walk(server, "ACTIVE!103", Path.GetFileName(dir))("id").ToString()).Count)
             Assert.Contains(t.Form.lvProgress.Items.Cast(Of ListViewItem), Function(i) i.Text.StartsWith("No import license"))
         End Using
     End Sub
@@ -122,7 +126,6 @@ Public Class ImportTests
     <Fact>
     Public Sub AZipIsExtractedOnTheProPath()
         Dim dir = LocalTree()
-        Directory.CreateDirectory(dir)
         Using zip = ZipFile.Open(Path.Combine(dir, "pack.zip"), ZipArchiveMode.Create), w As New StreamWriter(zip.CreateEntry("in/d.txt").Open())
             w.Write("delta")
         End Using
@@ -130,9 +133,7 @@ Public Class ImportTests
             t.SetField("bolLicensedImportPro", True)
             t.Form.chkExtractZipFiles.Checked = True
             ImportFolders(t, "ACTIVE!103", "folder", "Documents", dir)
-            Dim fld = Named(Children(server, "folders", "ACTIVE!103"), Path.GetFileName(dir))
-            Dim inner = Named(Children(server, "folders", Named(Children(server, "folders", fld("id").ToString()), "pack.zip")("id").ToString()), "in")
-            Assert.Equal("delta", Content(server, Named(Children(server, "folders", inner("id").ToString()), "d")))
+            Assert.Equal("delta", Content(server, Walk(server, "ACTIVE!103", Path.GetFileName(dir), "pack.zip", "in", "d")))
         End Using
     End Sub
 

@@ -37,7 +37,7 @@ Partial Public Class Form1
 
         ' Tokens are replaced as plain, case-sensitive substrings in list order, so a token
         ' contained in a later token must come after it. Item 0 is the token and item 1 the key
-        ' read from ws. ListOfFolderVariables must be set before this runs.
+        ' read from ws.
         For Each ListOfFolderVariable As List(Of String) In ListOfFolderVariables
             If newFolderPath.Contains(ListOfFolderVariable(0)) Then
                 newFolderPath = newFolderPath.Replace(ListOfFolderVariable(0), CStr(ws(ListOfFolderVariable(1))))

@@ -682,8 +682,8 @@ Partial Public Class Form1
         ' Empty or Nothing paths, and paths already in extended form, are returned unchanged.
         If String.IsNullOrEmpty(inputPath) Then
             Return inputPath
-        ElseIf inputPath.StartsWith("\\?\") Then
-            ' Already extended
+        ElseIf inputPath.StartsWith("\\?\") OrElse Path.DirectorySeparatorChar <> "\"c Then
+            ' Already extended, or not on Windows, where there is no \\?\ form
             Return inputPath
         Else
             ' Get the absolute path

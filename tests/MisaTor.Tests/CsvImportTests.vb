@@ -113,6 +113,27 @@ Public Class CsvImportTests
     End Sub
 
     <Fact>
+    Public Sub ClassAndAuthorPickersOfferAndCheckTheLibrarysValues()
+        Using server As New WorkServer(), t As New TestForm()
+            t.Connect(server, "mbrown", "secret2")
+            Dim items = Function(cb As ComboBox) String.Join(",", cb.Items.Cast(Of Object))
+            t.Form.cbEmailDocClass.Text = "MAI"
+            t.Call("cbEmailDocClass_KeyUp", t.Form.cbEmailDocClass, New KeyEventArgs(Keys.I))
+            Assert.Equal("EMAIL", items(t.Form.cbEmailDocClass))
+            t.Form.cbDocClass.Text = "CORR"
+            t.Call("cbDocClass_KeyUp", t.Form.cbDocClass, New KeyEventArgs(Keys.R))
+            Assert.Equal("CORR|IN,OUT", items(t.Form.cbDocClass) & "|" & items(t.Form.cbDocSubClass))
+            t.Form.cbAuthor.Text = "SMI"
+            t.Call("cbAuthor_DropDown", t.Form.cbAuthor, EventArgs.Empty)
+            Assert.Equal("JSMITH", items(t.Form.cbAuthor))
+            t.Form.cbAuthor.Text = "NOBODY"
+            t.Call("cbAuthor_Leave", t.Form.cbAuthor, EventArgs.Empty)
+            t.Call("cbDocClass_Leave", t.Form.cbDocClass, EventArgs.Empty)
+            Assert.Equal("|CORR", t.Form.cbAuthor.Text & "|" & t.Form.cbDocClass.Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SavedSettingsLoadBackIntoTheMappings()
         Dim cfg = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".cfg")
         Dim rowsOf = Function(lv As ListView) lv.Items.Cast(Of ListViewItem).Select(Function(i) CStr(i.Tag) & ":" & String.Join("/", i.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))).ToArray()

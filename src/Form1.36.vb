@@ -679,8 +679,8 @@ Partial Public Class Form1
         ' has no extended form (Mono on Unix), are returned unchanged.
         If String.IsNullOrEmpty(inputPath) OrElse Path.DirectorySeparatorChar <> "\"c Then
             Return inputPath
-        ElseIf inputPath.StartsWith("\\?\") Then
-            ' Already extended
+        ElseIf inputPath.StartsWith("\\?\") OrElse Path.DirectorySeparatorChar <> "\"c Then
+            ' Already extended, or not on Windows, where there is no \\?\ form
             Return inputPath
         Else
             ' Get the absolute path

@@ -19,7 +19,7 @@ Public Class GetIcon
     End Function
 
     Public Shared Function GetFolderIcon(ByVal folderpath As String, ByVal large As Boolean) As Bitmap
-        Return Sized(Icon.ExtractAssociatedIcon(folderpath), If(large, IconSize.SHGFI_LARGEICON, IconSize.SHGFI_SMALLICON))
+        Return Sized(If(File.Exists(folderpath), Icon.ExtractAssociatedIcon(folderpath), Nothing), If(large, IconSize.SHGFI_LARGEICON, IconSize.SHGFI_SMALLICON))
     End Function
 
     Private Shared Function Sized(ByVal ico As Icon, ByVal size As IconSize) As Bitmap

@@ -34,7 +34,8 @@ Public Class TestForm
     Private Sub closer_Tick(sender As Object, e As EventArgs) Handles closer.Tick
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
             If f Is Form OrElse Not f.Visible OrElse Not f.Modal Then Continue For
-            Messages.Add(f.Text & ": " & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
+            Dim body = f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)   ' Mono draws a message box's text
+            Messages.Add(f.Text & ": " & If(body?.GetValue(f), String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text))))
             f.DialogResult = Answer
         Next
     End Sub

@@ -14,6 +14,8 @@ Public Class TestForm
     Public ReadOnly Form As MisaTor.Form1
     Public ReadOnly Messages As New List(Of String)
     Public Shared Answer As DialogResult = DialogResult.OK
+    ''' <summary>The path that a file or folder dialog picks when it is answered (none when Nothing).</summary>
+    Public Shared Pick As String
     Private WithEvents closer As New Timer With {.Interval = 200}
 
     Public Sub New(Optional settings As Dictionary(Of String, String) = Nothing)
@@ -36,6 +38,13 @@ Public Class TestForm
             If f Is Form OrElse Not f.Visible OrElse Not f.Modal Then Continue For
             Dim body = f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)   ' Mono draws a message box's text
             Messages.Add(f.Text & ": " & If(body?.GetValue(f), String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text))))
+            Dim dlg = f.GetType().GetField("owner", BindingFlags.Instance Or BindingFlags.NonPublic)?.GetValue(f)   ' Mono's file and folder dialogs
+            If Pick IsNot Nothing AndAlso TypeOf dlg Is FolderBrowserDialog Then CType(dlg, FolderBrowserDialog).SelectedPath = Pick
+            If Pick IsNot Nothing AndAlso TypeOf dlg Is FileDialog Then
+                GetType(FileDialog).GetField("fileNameComboBox", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dlg).Text = Pick
+                GetType(FileDialog).GetField("openSaveButton", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dlg).PerformClick()
+                Continue For
+            End If
             f.DialogResult = Answer
         Next
     End Sub
@@ -68,6 +77,7 @@ Public Class TestForm
 
     Public Sub Dispose() Implements IDisposable.Dispose
         closer.Stop()
+        Pick = Nothing
         Form.Dispose()
         Application.DoEvents()
     End Sub

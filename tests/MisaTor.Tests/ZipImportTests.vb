@@ -115,21 +115,33 @@ Public Class ZipImportTests
     End Sub
 
     <Fact>
-    Public Sub SavedSettingsOpenIntoTheZipTab()
-        Dim cfg = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".cfg")
-        Dim zip = MakeZip("case.zip")
-        Using t As New TestForm()
-            t.Form.txtZipFile.Text = zip
-            t.Form.txtZipRootImportID.Text = "ACTIVE!103"
-            t.Form.chkRemoveZipExtension.Checked = True
-            t.Form.txtZIPPassword.Text = "secret"
-            t.Call("SaveConfigSettings", cfg, "zipimport", t.Form.TabImportFromZIP.Controls)
-        End Using
-        Using t As New TestForm()
-            Assert.Equal("zipimport", t.Call("GetConfigType", cfg))
-            t.Call("LoadConfigSettings", cfg)
-            Assert.Equal({zip, "ACTIVE!103", ""}, {t.Form.txtZipFile.Text, t.Form.txtZipRootImportID.Text, t.Form.txtZIPPassword.Text})
-            Assert.True(t.Form.chkRemoveZipExtension.Checked)
+    Public Sub SavedSettingsOpenIntoTheZipTabAndOtherSettingsAreRefused()
+        Dim zip = MakeZip("case.zip"), cfg = zip & ".cfg", csv = zip & ".csv.cfg"
+        Using server As New WorkServer()
+            Using t As New TestForm()
+                Ready(t, server)
+                Target(t, "ACTIVE!103")
+                t.Form.ImportFromZIPToolStripMenuItem.PerformClick()
+                t.Form.txtZipFile.Text = zip
+                t.Form.chkRemoveZipExtension.Checked = True
+                t.Form.txtZIPPassword.Text = "secret"
+                TestForm.Pick = cfg
+                t.Form.SaveZIPImportSettingsToolStripMenuItem.PerformClick()
+                t.Call("SaveConfigSettings", csv, "csvimport", t.Form.tabImportCSV.Controls)
+            End Using
+            Using t As New TestForm()
+                Ready(t, server)
+                TestForm.Pick = csv
+                t.Form.OpenZIPImportSettingsToolStripMenuItem.PerformClick()
+                Assert.Contains(t.Messages, Function(m) m.Contains("'csvimport' configuration, not a ZIP Import configuration"))
+                Assert.Equal("", t.Form.txtZipFile.Text)
+                TestForm.Pick = cfg
+                t.Form.OpenZIPImportSettingsToolStripMenuItem.PerformClick()
+                Assert.Equal({zip, "ACTIVE!103", ""}, {t.Form.txtZipFile.Text, t.Form.txtZipRootImportID.Text, t.Form.txtZIPPassword.Text})
+                Assert.True(t.Form.chkRemoveZipExtension.Checked)
+                Assert.Equal("case.zip", t.Form.tvZIPFolders.Nodes(0).Text)
+                Assert.Same(t.Form.TabImportFromZIP, t.Form.TabControl1.SelectedTab)
+            End Using
         End Using
     End Sub
 

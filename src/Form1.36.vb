@@ -679,8 +679,9 @@ Partial Public Class Form1
     ''' current directory first.
     ''' </summary>
     Private Function ToExtendedPath(ByVal inputPath As String) As String
-        ' Empty or Nothing paths, and paths already in extended form, are returned unchanged.
-        If String.IsNullOrEmpty(inputPath) Then
+        ' Empty or Nothing paths, paths already in extended form, and every path where the system
+        ' has no extended form (Mono on Unix), are returned unchanged.
+        If String.IsNullOrEmpty(inputPath) OrElse Path.DirectorySeparatorChar <> "\"c Then
             Return inputPath
         ElseIf inputPath.StartsWith("\\?\") Then
             ' Already extended

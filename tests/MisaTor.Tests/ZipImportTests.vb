@@ -30,13 +30,12 @@ Public Class ZipImportTests
     End Sub
 
     ''' <summary>Adds a workspace node (and a folder node under it) to My Workspaces and selects the last.</summary>
-    Public Shared Function Target(t As TestForm, Optional folderId As String = Nothing) As TreeNode
+    Public Shared Sub Target(t As TestForm, Optional folderId As String = Nothing)
         Dim n = t.Form.tvMyMatters.Nodes.Add("ACTIVE!100", "Acme Corp - General advice", "workspace", "workspace")
         n.Tag = "ACTIVE!100"
         If folderId IsNot Nothing Then n = n.Nodes.Add(folderId, "Documents", "folder", "folder") : n.Tag = folderId
         t.Form.tvMyMatters.SelectedNode = n
-        Return n
-    End Function
+    End Sub
 
     ''' <summary>"folder/…/name.ext" → content of every document under a container of the server.</summary>
     Public Shared Function Contents(server As WorkServer, container As String, Optional prefix As String = "") As Dictionary(Of String, String)

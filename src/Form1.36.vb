@@ -675,9 +675,8 @@ Partial Public Class Form1
     ''' current directory first.
     ''' </summary>
     Private Function ToExtendedPath(ByVal inputPath As String) As String
-        ' Empty or Nothing paths, paths already in extended form, and every path where the system
-        ' has no extended form (Mono on Unix), are returned unchanged.
-        If String.IsNullOrEmpty(inputPath) OrElse Path.DirectorySeparatorChar <> "\"c Then
+        ' Empty or Nothing paths, and paths already in extended form, are returned unchanged.
+        If String.IsNullOrEmpty(inputPath) Then
             Return inputPath
         ElseIf inputPath.StartsWith("\\?\") OrElse Path.DirectorySeparatorChar <> "\"c Then
             ' Already extended, or not on Windows, where there is no \\?\ form

@@ -145,7 +145,7 @@ Public Class CsvImportTests
             folders = rowsOf(t.Form.lvCSVFolderMappings)
             t.Call("SaveConfigSettings", cfg, "csvimport", t.Form.tabImportCSV.Controls)
         End Using
-        Using t As New TestForm()
+        Using t As New TestForm(fresh:=False)
             Assert.Equal("csvimport", t.Call("GetConfigType", cfg))
             t.Call("LoadConfigSettings", cfg)
             Assert.Equal({"<PATHANDFILENAME>:File/<PATHANDFILENAME>//", "name:Name/Description//", "type:Type/Type//", ":Folder///", ":DocId///ID", ":Version///Version"}, rowsOf(t.Form.lvCSVImportFieldMappings))

@@ -18,7 +18,9 @@ Public Class TestForm
     Public Shared Pick As String
     Private WithEvents closer As New Timer With {.Interval = 200}
 
-    Public Sub New(Optional settings As Dictionary(Of String, String) = Nothing)
+    ''' <summary>Opens the form on the given settings; unless fresh is False, those of earlier tests are gone.</summary>
+    Public Sub New(Optional settings As Dictionary(Of String, String) = Nothing, Optional fresh As Boolean = True)
+        If fresh Then Registry.CurrentUser.DeleteSubKeyTree(RegKey, False)
         Using key = Registry.CurrentUser.CreateSubKey(RegKey)
             If settings IsNot Nothing Then
                 For Each kv In settings

@@ -128,7 +128,7 @@ Public Class ZipImportTests
                 t.Form.SaveZIPImportSettingsToolStripMenuItem.PerformClick()
                 t.Call("SaveConfigSettings", csv, "csvimport", t.Form.tabImportCSV.Controls)
             End Using
-            Using t As New TestForm()
+            Using t As New TestForm(fresh:=False)
                 Ready(t, server)
                 TestForm.Pick = csv
                 t.Form.OpenZIPImportSettingsToolStripMenuItem.PerformClick()

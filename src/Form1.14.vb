@@ -87,6 +87,8 @@ Partial Public Class Form1
                             url = "/libraries/" & db & "/documents?" & "sort_order=asc&include_subtree=false&total=true&limit=" & doclimitexport.ToString & "&container_id=" & folderid
                         End If
 
+                        If chkEmails.Checked = False Then url += "&exclude_emails=true"
+                        If chkDocs.Checked = False And chkEmails.Checked = True Then url += "&email_only=true"
                         If chkLatestVersionsOnly.Checked = False Then
                             url = url & "&latest=false"
                         End If

@@ -489,7 +489,7 @@ Public Module Api
             If c Is Nothing Then Throw New ApiError(404, "NotFound", "No such container: " & cid)
             If Access(r.User, c) = "none" Then Throw New ApiError(403, "Forbidden", "No access to " & cid)
             Dim ids As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {cid}
-            If r.Qv("include_subtree") = "true" Then
+            If r.Qv("include_subtree") <> "false" Then   ' the subtree unless include_subtree=false
                 Dim stack As New Stack(Of String)({cid})
                 While stack.Count > 0
                     For Each ch In Children(stack.Pop()).Where(Function(x) S(x, "wstype") = "folder")

@@ -194,13 +194,6 @@ Partial Public Class Form1
                 TabControl1.SelectedTab = tabProgress
                 SetProgressView("Messages")
 
-                SaveMetadataSettings()
-
-                ' The header needs both options and is written before any item is exported.
-                If chkMetadata.Checked = True And chkHeader.Checked = True Then
-                    WriteMetadataHeader()
-                End If
-
                 ' Open ZIP archive once before export if checkbox is checked (but not for metadata only export)
                 If chkExportToZip.Checked AndAlso Not IsMetadataOnlyExport Then
                     ' The archive is opened once, so every marked item lands in one file. The name
@@ -208,6 +201,13 @@ Partial Public Class Form1
                     Dim zipPath As String = IO.Path.Combine(txtExportTo.Text, "export_" & DateTime.Now.ToString("yyyyMMdd_HHmmss") & ".zip")
                     OpenZipArchive(zipPath)
                     WriteLog(bolLog, "ZIP export started: " & zipPath)
+                End If
+
+                SaveMetadataSettings()
+
+                ' The header needs both options and is written before any item is exported.
+                If chkMetadata.Checked = True And chkHeader.Checked = True Then
+                    WriteMetadataHeader()
                 End If
 
                 ' Reset here so the summary covers only this run, whether exporting or only

@@ -115,6 +115,12 @@ Partial Public Class Form1
             lvProgress.Items.Clear()
             TabControl1.SelectedTab = tabProgress
             SetProgressView("Messages")
+            ' Open ZIP archive if export-to-zip is enabled
+            If chkExportToZip.Checked AndAlso Not IsMetadataOnlyExport Then
+                Dim zipPath = Path.Combine(txtExportTo.Text, "export_" & DateTime.Now.ToString("yyyyMMdd_HHmmss") & ".zip")
+                OpenZipArchive(zipPath)
+                WriteLog(bolLog, "ZIP export started: " & zipPath)
+            End If
             SaveMetadataSettings()
             ' The metadata header is written before any workspace is exported, so it comes first.
             If chkMetadata.Checked = True And chkHeader.Checked = True Then
@@ -126,13 +132,6 @@ Partial Public Class Form1
             totalexporteddocs = 0
             totalduplicatedocs = 0
             WriteReportStart(reportfilename, "Export from Workspace Search", False)
-
-            ' Open ZIP archive if export-to-zip is enabled
-            If chkExportToZip.Checked AndAlso Not IsMetadataOnlyExport Then
-                Dim zipPath = Path.Combine(txtExportTo.Text, "export_" & DateTime.Now.ToString("yyyyMMdd_HHmmss") & ".zip")
-                OpenZipArchive(zipPath)
-                WriteLog(bolLog, "ZIP export started: " & zipPath)
-            End If
 
             stp = New Stopwatch
             stp.Start()

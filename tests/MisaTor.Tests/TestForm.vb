@@ -14,6 +14,8 @@ Public Class TestForm
     Public ReadOnly Form As MisaTor.Form1
     Public ReadOnly Messages As New List(Of String)
     Public Shared Answer As DialogResult = DialogResult.OK
+    ''' <summary>When set, typed into the text box of an input box before it is answered.</summary>
+    Public Shared InputText As String
     Private WithEvents closer As New Timer With {.Interval = 200}
 
     Public Sub New(Optional settings As Dictionary(Of String, String) = Nothing)
@@ -34,7 +36,11 @@ Public Class TestForm
     Private Sub closer_Tick(sender As Object, e As EventArgs) Handles closer.Tick
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
             If f Is Form OrElse Not f.Visible OrElse Not f.Modal Then Continue For
-            Messages.Add(f.Text & ": " & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
+            Dim boxText = f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)   ' Mono's message box draws its text
+            Messages.Add(f.Text & ": " & If(boxText?.GetValue(f), "") & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
+            For Each box In f.Controls.OfType(Of TextBox)().Where(Function(x) InputText IsNot Nothing)
+                box.Text = InputText
+            Next
             f.DialogResult = Answer
         Next
     End Sub

@@ -76,11 +76,16 @@ Public Class ExportTests
         Return String.Join(vbLf, t.Form.lvProgress.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
     End Function
 
-    ''' <summary>What the server sends for a path of the customer's API.</summary>
+    ''' <summary>A client signed in to the server as jsmith, for what it holds; paths are the customer's API's.</summary>
+    Private Function Client() As WebClient
+        Dim wc As New WebClient()
+        If token Is Nothing Then token = Newtonsoft.Json.Linq.JObject.Parse(wc.UploadString(server.Url & "/auth/oauth2/token?grant_type=password&username=jsmith&password=secret1", ""))("access_token").ToString()
+        wc.Headers("X-Auth-Token") = token
+        Return wc
+    End Function
+
     Private Function Download(path As String) As Byte()
-        Using wc As New WebClient()
-            If token Is Nothing Then token = Newtonsoft.Json.Linq.JObject.Parse(wc.UploadString(server.Url & "/auth/oauth2/token?grant_type=password&username=jsmith&password=secret1", ""))("access_token").ToString()
-            wc.Headers("X-Auth-Token") = token
+        Using wc = Client()
             Return wc.DownloadData(server.Url & "/api/v2/customers/1" & path)
         End Using
     End Function
@@ -121,9 +126,8 @@ Public Class ExportTests
 
     ''' <summary>Files more small documents into a folder through the server's upload.</summary>
     Private Sub Upload(folder As String, count As Integer)
-        Download("")
         Using c As New Http.HttpClient()
-            c.DefaultRequestHeaders.Add("X-Auth-Token", token)
+            c.DefaultRequestHeaders.Add("X-Auth-Token", Client().Headers("X-Auth-Token"))
             For i = 1 To count
                 Using body As New Http.MultipartFormDataContent()
                     body.Add(New Http.StringContent("{""doc_profile"":{""name"":""Note " & i & """,""class"":""DOC"",""type"":""ANSI""}}"), """profile""")
@@ -232,9 +236,11 @@ Public Class ExportTests
         Menu(t.Form.tvMyMatters, "ARCHIVE!500", t.Form.MarkForExportToolStripMenuItem)
         Menu(t.Form.tvMyMatters, "ARCHIVE!500", t.Form.MarkForExportToolStripMenuItem)
         t.Form.txtSearch.Text = "Litigation"
+        Press(t.Form.btnWorkspaceSearch)
+        Menu(t.Form.tvSearch, "ACTIVE!110", t.Form.tslSearchMark)
         Press(t.Form.btnAddSearchToMarked)
-        Dim marked = Function() t.Form.lvMarkedForExport.Items.Cast(Of ListViewItem).Select(Function(i) i.ImageKey & " " & CStr(i.Tag)).OrderBy(Function(x) x).ToArray()
-        Dim all = {"folder ACTIVE!101", "search database=ACTIVE~csvfile=~name_or_description=*Litigation*", "workspace ARCHIVE!500"}
+        Dim marked = Function() t.Form.lvMarkedForExport.Items.Cast(Of ListViewItem).Select(Function(i) i.ImageKey & " " & CStr(i.Tag)).OrderBy(Function(x) x, StringComparer.Ordinal).ToArray()
+        Dim all = {"folder ACTIVE!101", "search database=ACTIVE~csvfile=~name_or_description=*Litigation*", "workspace ACTIVE!110", "workspace ARCHIVE!500"}
         Assert.Equal(all, marked())
 
         TestForm.InputText = "Team"
@@ -247,7 +253,7 @@ Public Class ExportTests
 
         t.Form.lvMarkedForExport.Items.Cast(Of ListViewItem).First(Function(i) i.ImageKey = "search").Selected = True
         t.Form.RemoveFromListToolStripMenuItem.PerformClick()
-        Assert.Equal({all(0), all(2)}, marked())
+        Assert.Equal({all(0), all(2), all(3)}, marked())
         ListMenu(t.Form.DeleteSavedListToolStripMenuItem, "Team")
         Assert.Null(Registry.CurrentUser.OpenSubKey(TestForm.RegKey & "Marked for Export\Team"))
     End Sub
@@ -303,7 +309,6 @@ Public Class ExportTests
         Assert.Contains("color: #445566", html)
         Assert.Equal(5, Files().Length)
         Assert.All(Files().Where(Function(f) f <> "index.html"), Sub(f) Assert.Contains("href=""" & WebUtility.HtmlEncode(f) & """", html))
-        File.Delete(logo)
     End Sub
 
     <Fact>
@@ -343,6 +348,17 @@ Public Class ExportTests
         Menu(t.Form.tvMyMatters, "ACTIVE!100", t.Form.ExportFromHereToolStripMenuItem)
         Assert.Equal({WS & "Correspondence/Letters/Terms agreed (1020v1).msg"}, Files())
         Assert.Equal(0, t.Form.trvExceptions.Nodes.Count)
+    End Sub
+
+    <Fact>
+    Public Sub SkipEmptyFoldersLeavesOutAFolderWithNoDocuments()
+        Open()
+        Client().UploadString(server.Url & "/api/v2/customers/1/libraries/ACTIVE/folders/ACTIVE!103/subfolders", "{""name"":""Empty""}")
+        Menu(t.Form.tvMyMatters, "ACTIVE!103", t.Form.ExportFromHereToolStripMenuItem)
+        Assert.False(Directory.Exists(Path.Combine(dir, "Documents", "Empty")))
+        t.Form.chkSkipEmptyFolders.Checked = False
+        Menu(t.Form.tvMyMatters, "ACTIVE!103", t.Form.ExportFromHereToolStripMenuItem)
+        Assert.True(Directory.Exists(Path.Combine(dir, "Documents", "Empty")))
     End Sub
 
     <Fact>
@@ -418,5 +434,6 @@ Public Class ExportTests
         t?.Dispose()
         server.Dispose()
         If Directory.Exists(dir) Then Directory.Delete(dir, True)
+        File.Delete(dir & "-logo.svg")
     End Sub
 End Class

@@ -16,6 +16,8 @@ Public Class TestForm
     Public Shared Answer As DialogResult = DialogResult.OK
     ''' <summary>The path that a file or folder dialog picks when it is answered (none when Nothing).</summary>
     Public Shared Pick As String
+    ''' <summary>When set, typed into the text box of an input box before it is answered.</summary>
+    Public Shared InputText As String
     Private WithEvents closer As New Timer With {.Interval = 200}
 
     ''' <summary>Opens the form on the given settings; unless fresh is False, those of earlier tests are gone.</summary>
@@ -47,6 +49,9 @@ Public Class TestForm
                 GetType(FileDialog).GetField("openSaveButton", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dlg).PerformClick()
                 Continue For
             End If
+            For Each box In f.Controls.OfType(Of TextBox)().Where(Function(x) InputText IsNot Nothing)
+                box.Text = InputText
+            Next
             f.DialogResult = Answer
         Next
     End Sub

@@ -27,10 +27,9 @@ Public Class ExportTests
 
     ''' <summary>Starts the program (with its default settings unless kept), signs in and chooses the export folder.</summary>
     Private Sub Open(Optional keepSettings As Boolean = False)
-        If Not keepSettings Then Registry.CurrentUser.DeleteSubKeyTree(TestForm.RegKey, False)
         t?.Dispose()
         Directory.CreateDirectory(dir)
-        t = New TestForm()
+        t = New TestForm(fresh:=Not keepSettings)
         t.Connect(server)
         t.Form.txtExportTo.Text = dir
     End Sub

@@ -583,6 +583,7 @@ Partial Public Class Form1
             sinput = InputBox("Enter Database name : ", "", "")
             lviDatabaseName = item.SubItems.Add(sinput)
             lviDatabaseName.Tag = sinput
+            item.SubItems.Add("")
 
         Catch ex As Exception
 

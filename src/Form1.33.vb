@@ -72,7 +72,7 @@ Partial Public Class Form1
                             SaveZIPImportSettingsToolStripMenuItem.Enabled = False
                             SaveCSVImportSettingsAndAddToBatchImportToolStripMenuItem.Enabled = True
                             SaveZipImportSettingsAndAddtoBatchImportToolStripMenuItem.Enabled = False
-                        Case "*Import From PST"
+                        Case "*PST Import"
                             If txtPSTRootImportID.Text = "" Then
                                 MessageBox.Show("Please select the Workspace/Folder to import into")
                                 TabControl1.SelectedTab = TabMyMatters

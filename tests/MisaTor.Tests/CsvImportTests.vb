@@ -18,11 +18,24 @@ Public Class CsvImportTests
         Next
         File.WriteAllLines(Path.Combine(dir, "list.csv"), {"File,Name,Type,Folder,DocId,Version"}.Concat(rows.Select(Function(x) Path.Combine(dir, x) & New String(","c, 5 - x.Count(Function(c) c = ","c)))))
         t.Connect(server, "mbrown", "secret2")
+        Map(t, {"<PATHANDFILENAME>", "name", "type", "", "ID", "Version"}.Take(If(versions, 6, 4)).ToArray())
+        t.Form.tvMyMatters.SelectedNode = t.Form.tvMyMatters.Nodes(0).Nodes.Cast(Of TreeNode).First(Function(n) CStr(n.Tag) = "ACTIVE!100")
+        t.Form.ImportFromCSVToolStripMenuItem.PerformClick()
+        t.Form.TabControl2.SelectedTab = t.Form.tabCSVFolders
+        t.Form.rbAddDocsBasedonMetadataMap.Checked = True
+        t.Form.cboFolderMetadataField.Text = "Folder"
+        t.Form.btnGetCSVMetadata.PerformClick()
+        t.Form.cbDocClass.Text = "DOC"
+        t.Form.cbAuthor.Text = "MBROWN"
+    End Sub
+
+    ''' <summary>Reads dir's list.csv on the CSV Import tab and maps its columns in order to the fields, ID and Version ("" maps none).</summary>
+    Private Sub Map(t As TestForm, fields As String())
         t.Form.TabControl1.SelectedTab = t.Form.tabImportCSV
         t.Form.txtCSVImportFile.Text = Path.Combine(dir, "list.csv")
         t.Call("ReadCSVImportFile")
         t.Call("ctmImportCSVFieldMappings_Opening", t.Form.ctmImportCSVFieldMappings, New CancelEventArgs())
-        For Each m In {"<PATHANDFILENAME>", "name", "type", "", "ID", "Version"}.Select(Function(f, i) Tuple.Create(i, f)).Where(Function(x) x.Item2 <> "" AndAlso (versions OrElse x.Item1 < 4))
+        For Each m In fields.Select(Function(f, i) Tuple.Create(i, f)).Where(Function(x) x.Item2 <> "")
             For Each it As ListViewItem In t.Form.lvCSVImportFieldMappings.Items
                 it.Selected = it.Index = m.Item1
             Next
@@ -32,14 +45,6 @@ Public Class CsvImportTests
                 Case Else : t.Form.IManageFieldToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem).First(Function(x) CStr(x.Tag) = m.Item2).PerformClick()
             End Select
         Next
-        t.Form.tvMyMatters.SelectedNode = t.Form.tvMyMatters.Nodes(0).Nodes.Cast(Of TreeNode).First(Function(n) CStr(n.Tag) = "ACTIVE!100")
-        t.Form.ImportFromCSVToolStripMenuItem.PerformClick()
-        t.Form.TabControl2.SelectedTab = t.Form.tabCSVFolders
-        t.Form.rbAddDocsBasedonMetadataMap.Checked = True
-        t.Form.cboFolderMetadataField.Text = "Folder"
-        t.Form.btnGetCSVMetadata.PerformClick()
-        t.Form.cbDocClass.Text = "DOC"
-        t.Form.cbAuthor.Text = "MBROWN"
     End Sub
 
     ''' <summary>Sets the folder of a value, as Assign to Folder does.</summary>
@@ -152,6 +157,34 @@ Public Class CsvImportTests
             Assert.Equal(fields, rowsOf(t.Form.lvCSVImportFieldMappings))
             Assert.Equal(folders, rowsOf(t.Form.lvCSVFolderMappings))
             Assert.Equal("ACTIVE!100|Folder|True|True", t.Form.lblWorkspaceID.Text & "|" & t.Form.cboFolderMetadataField.Text & "|" & t.Form.rbCSVImportIntoWorkspace.Checked & "|" & t.Form.rbAddDocsBasedonMetadataMap.Checked)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DatabaseRowFindsEachRowsWorkspaceInThatLibraryFromClientAndMatter()
+        Using server As New WorkServer(), t As New TestForm()
+            Directory.CreateDirectory(dir)
+            File.WriteAllText(Path.Combine(dir, "c1.txt"), "Closing memo")
+            File.WriteAllLines(Path.Combine(dir, "list.csv"), {"File,Name,Client,Matter", Path.Combine(dir, "c1.txt") & ",Final memo,3000,0001"})
+            t.Connect(server)
+            Map(t, {"<PATHANDFILENAME>", "name", "custom1", "custom2"})
+            t.Form.lvCSVImportFieldMappings.Items(2).Checked = True
+            t.Form.lvCSVImportFieldMappings.Items(3).Checked = True
+            TestForm.InputText = "ARCHIVE"
+            t.Form.AddDatabaseNameToolStripMenuItem.PerformClick()
+            TestForm.InputText = Nothing
+            t.Form.TabControl2.SelectedTab = t.Form.tabCSVFolders
+            t.Form.rbCSVImportIntoMetadataWorkspaces.Checked = True
+            t.Form.rbAddDocsToSameFolder.Checked = True
+            t.Form.txtWorkspaceFolder.Text = "Documents"
+            t.Form.cbDocClass.Text = "DOC"
+            t.Form.cbAuthor.Text = "JSMITH"
+            t.Form.btnTestCSVImport.PerformClick()
+            Assert.Contains("Import location will be Initech - Closed matter\Documents", Progress(t))
+            t.Form.TabControl1.SelectedTab = t.Form.tabImportCSV
+            t.Form.btnRunCSVImport.PerformClick()
+
+            Assert.Contains("Final memo", server.Get("/libraries/ARCHIVE/folders/ARCHIVE!501/children", "jsmith", "secret1")("data").Select(Function(d) d("name").ToString()))
         End Using
     End Sub
 

@@ -64,4 +64,17 @@ Public Class PstImportTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub OpeningTheTabAsksForATargetUntilOneIsChosen()
+        Using server As New WorkServer(), t As New TestForm()
+            t.Connect(server)
+            t.Form.TabControl1.SelectedTab = t.Form.TabPST
+            Assert.Contains(t.Messages, Function(m) m.Contains("Please select the Workspace/Folder to import into"))
+            Assert.Same(t.Form.TabMyMatters, t.Form.TabControl1.SelectedTab)
+            t.Form.tvMyMatters.SelectedNode = t.Form.tvMyMatters.Nodes.Cast(Of TreeNode).Last().Nodes(1)   ' My Favorites \ Correspondence
+            t.Form.ImportFromPSTToolStripMenuItem.PerformClick()
+            Assert.Same(t.Form.TabPST, t.Form.TabControl1.SelectedTab)
+        End Using
+    End Sub
+
 End Class

@@ -103,10 +103,10 @@ Partial Public Class Form1
                             searchurl = searchurl & "&latest=false"
                         End If
                         If Not custom1 = "" Then
-                            searchurl = searchurl & "&custom1=" & custom1
+                            searchurl = searchurl & "&custom1=" & Uri.EscapeDataString(custom1)
                         End If
                         If Not custom2 = "" Then
-                            searchurl = searchurl & "&custom2=" & custom2
+                            searchurl = searchurl & "&custom2=" & Uri.EscapeDataString(custom2)
                         End If
 
                         data = RestCall(searchurl, "GET", Not bolAborted, "", 1, False, "ExportOrphanDocs")
@@ -356,7 +356,7 @@ Partial Public Class Form1
                     If File.Exists(custom1) Then
                         WriteLog(bolLog, "Searching for workspaces using CSV File " & custom1)
 
-                        Dim MyReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(custom1, System.Text.Encoding.UTF7)
+                        Using MyReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(custom1, System.Text.Encoding.UTF8)
                         MyReader.Delimiters = New String() {","}
                         MyReader.TextFieldType = FieldType.Delimited
                         Dim CurrentRow As String()
@@ -414,7 +414,7 @@ Partial Public Class Form1
                                     ' A condition whose value resolves to an empty string is left
                                     ' out of the URL.
                                     If Not csvstring = "" Then
-                                        searchurl = searchurl & "&" & name & "=" & csvstring
+                                        searchurl = searchurl & "&" & name & "=" & Uri.EscapeDataString(csvstring)
                                     End If
                                 Next
 
@@ -482,6 +482,7 @@ Partial Public Class Form1
                             End While
 
                         End While
+                        End Using
 
                         Me.lblSearchCount.Text = "Found: " & Me.tvSearch.Nodes.Count.ToString
                     Else

@@ -129,7 +129,7 @@ Partial Public Class Form1
                             lvProgressItem = lvProgress.Items.Add("Processing workspace " & fPath)
                             lvProgressItem.ForeColor = Color.DarkBlue
                             lvProgressItem.EnsureVisible()
-                            If chkWorkspaceReports.Checked = True AndAlso IsMetadataOnlyExport = False Then
+                            If chkWorkspaceReports.Checked = True AndAlso IsMetadataOnlyExport = False AndAlso Not exportedfolders.Contains(folderid) Then
                                 If Directory.Exists(exportpath & "\" & fPath) = False Then Directory.CreateDirectory(exportpath & "\" & fPath)
                                 ' The report goes in exportpath\name\name.html. The depth is the
                                 ' character count of the workspace folder plus its backslash, e.g.
@@ -153,7 +153,7 @@ Partial Public Class Form1
                             lvProgressItem = lvProgress.Items.Add("Processing workspace " & fPath)
                             lvProgressItem.ForeColor = Color.DarkBlue
                             lvProgressItem.EnsureVisible()
-                            If chkWorkspaceReports.Checked = True AndAlso IsMetadataOnlyExport = False Then
+                            If chkWorkspaceReports.Checked = True AndAlso IsMetadataOnlyExport = False AndAlso Not exportedfolders.Contains(folderid) Then
                                 If Directory.Exists(exportpath & "\" & fPath) = False Then Directory.CreateDirectory(exportpath & "\" & fPath)
                                 reportWSfilename = exportpath & "\" & fPath & "\" & fPath & ".html"
                                 reportWSDepth = (exportpath & "\" & fPath).Length + 1
@@ -227,10 +227,12 @@ Partial Public Class Form1
                                 Exit Sub
                             End If
 
-                            jResults = jResults("data")
-                            If jResults.length = 0 Then
-                                bolExportDocs = False
-                                WriteLog(bolLog, "Skipping empty folder")
+                            If jResults IsNot Nothing Then
+                                jResults = jResults("data")
+                                If jResults.length = 0 Then
+                                    bolExportDocs = False
+                                    WriteLog(bolLog, "Skipping empty folder")
+                                End If
                             End If
                         ElseIf chkSkipEmptyFolders.Checked = True Then
                             'We have a folder

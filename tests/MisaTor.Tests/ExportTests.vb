@@ -229,6 +229,23 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub AWorkspaceReachedTwiceKeepsItsFinishedWorkspaceReport()
+        Open()
+        t.SetField("bolLicensedExportPro", True)
+        t.Form.chkExportReport.Checked = True
+        t.Form.chkWorkspaceReports.Checked = True
+        t.Form.txtBatchSize.Text = "100"
+        Menu(t.Form.tvMyMatters, "ACTIVE!100", t.Form.MarkForExportToolStripMenuItem)
+        t.Form.txtSearch.Text = "Acme"   ' finds the marked workspace again
+        Press(t.Form.btnAddSearchToMarked)
+        Press(t.Form.btnExportNow)
+        Assert.Contains("Workspace already exported", Progress())
+        Dim report = File.ReadAllText(Path.Combine(dir, WS & "Acme Corp - General advice.html"))
+        Assert.Contains("Correspondence", report)
+        Assert.EndsWith("</HTML>", report.TrimEnd())
+    End Sub
+
+    <Fact>
     Public Sub MarkedListIsMarkedSavedOpenedAndDeleted()
         Open()
         Menu(t.Form.tvMyMatters, "ACTIVE!101", t.Form.MarkForExportToolStripMenuItem)

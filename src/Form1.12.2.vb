@@ -100,6 +100,8 @@ Partial Public Class Form1
                 ' The response overwrites jsonstring only on success, which ends the loop. A retry
                 ' therefore resends the original body.
                 jsonstring = streamreader.ReadToEnd
+                streamreader.Close()
+                response.Close()
 
                 Dim js As New JavaScriptSerializer
                 data = js.Deserialize(Of Object)(jsonstring) ' Convert JSON string to an object
@@ -217,7 +219,7 @@ Partial Public Class Form1
 
 
             Dim endpoint = "/libraries/" + db + "/documents/reserve"
-            objtemp = RestCall(endpoint, "GET", Not bolAborted, "", , , "GetNextDocNum")
+            objtemp = RestCall(endpoint, "GET", bolAborted, "", , , "GetNextDocNum")
             If bolAborted Then
                 bolProcessing = False
                 objtemp = Nothing

@@ -94,8 +94,8 @@ Partial Public Class Form1
                     ' With the box unchecked, latest=false is sent to request all versions, not
                     ' only the latest ones.
                     If chkLatestVersionsOnly.Checked = False Then endpointurl = endpointurl & "&latest=false"
-                    If customer <> "" Then endpointurl = endpointurl & "&custom1=" & customer
-                    If database <> "" Then endpointurl = endpointurl & "&custom2=" & database
+                    If customer <> "" Then endpointurl = endpointurl & "&custom1=" & Uri.EscapeDataString(customer)
+                    If database <> "" Then endpointurl = endpointurl & "&custom2=" & Uri.EscapeDataString(database)
 
                     objDocs = RestCall(endpointurl, "GET", bolAborted, "", 1, False, "ExportOrphanDocs")
                     If bolAborted = True Then
@@ -116,10 +116,12 @@ Partial Public Class Form1
                     End If
 
                     ' The cursor is read in its own Try so that a malformed page does not abort
-                    ' the export. On failure strCursor keeps its previous value.
+                    ' the export. A page without a cursor is the last one.
                     Try
                         If bolLicensedExportPro = True Then
+                            strCursor = ""
                             If objDocs.containskey("cursor") = True Then strCursor = objDocs("cursor")
+                            If strCursor = "" Then bolGetDocs = False
                         Else
                             bolGetDocs = False
                         End If
@@ -298,7 +300,9 @@ Partial Public Class Form1
                         If Not objResults Is Nothing Then
 
 
+                            strCursor = ""
                             If objResults.containskey("cursor") = True Then strCursor = objResults("cursor")
+                            If strCursor = "" Then bolSearching = False
 
                             If objResults.containskey("data") = True Then
                                 objResults = objResults("data")
@@ -340,7 +344,7 @@ Partial Public Class Form1
                         WriteLog(bolLog, "Searching for workspaces using CSV File " & database)
 
                         ' parse CSV file
-                        Dim MyReader As Microsoft.VisualBasic.FileIO.TextFieldParser = OpenCSVParser(database)
+                        Using MyReader As Microsoft.VisualBasic.FileIO.TextFieldParser = OpenCSVParser(database)
 
                         ' define the parse rules.
                         MyReader.Delimiters = New String() {","}
@@ -405,7 +409,7 @@ Partial Public Class Form1
                                     ' An empty CSV value drops that parameter instead of sending
                                     ' it empty.
                                     If strCSVValue <> "" Then
-                                        endpointurl = endpointurl & "&" & param & "=" & strCSVValue
+                                        endpointurl = endpointurl & "&" & param & "=" & Uri.EscapeDataString(strCSVValue)
                                     End If
                                 Next
 
@@ -434,7 +438,9 @@ Partial Public Class Form1
 
                                     If Not objResults Is Nothing Then
 
+                                        strCursor = ""
                                         If objResults.containskey("cursor") = True Then strCursor = objResults("cursor")
+                                        If strCursor = "" Then bolSearching = False
 
                                         If objResults.containskey("data") = True Then
                                             objResults = objResults("data")
@@ -466,6 +472,7 @@ Partial Public Class Form1
                             Loop
 
                         Loop
+                        End Using
                         lblSearchCount.Text = "Found: " & tvSearch.Nodes.Count.ToString
 
                     Else

@@ -291,7 +291,7 @@ Partial Public Class Form1
                                                 Else
                                                     revisiondoc = revisiondoc("data")
                                                     If chkDebug.Checked = True Then
-                                                        WriteLog(True, "DEBUG: Documents found this batch=" & docs.length.ToString)
+                                                        WriteLog(True, "DEBUG: Documents found this batch=" & revisiondoc.length.ToString)
                                                     End If
                                                     'Get details of each document in result and add to listview
                                                     If revisiondoc.length > 0 Then
@@ -323,7 +323,7 @@ Partial Public Class Form1
                                                                 If Me.ExportDoc(revdoc, location, duplicatedoc, exportdocready, "", "") Then
                                                                     exportdocsuccess = True
                                                                     exporteddocs = exporteddocs + 1
-                                                                    totalsize = totalsize + doc("size")
+                                                                    totalsize = totalsize + revdoc("size")
 
                                                                 Else
                                                                     ' reset exportdocready flag
@@ -464,10 +464,10 @@ Partial Public Class Form1
                     Else
                         docs = docs("results")
                         If chkDebug.Checked = True Then
-                            WriteLog(True, "DEBUG: Documents found this batch=" & docs("results").length.ToString)
+                            WriteLog(True, "DEBUG: Documents found this batch=" & docs.length.ToString)
                         End If
                         'Get details of each document in result and add to listview
-                        If docs("results").length > 0 Then
+                        If docs.length > 0 Then
                             'for each doc in results, get the document properties and download to location defined in slocation.text
                             firstcallindex = 0 'init
                             For Each doc In docs
@@ -609,7 +609,7 @@ Partial Public Class Form1
                                                             If Me.ExportDoc(revdoc, location, duplicatedoc, exportdocready, "", "") Then
                                                                 exportdocsuccess = True
                                                                 exporteddocs = exporteddocs + 1
-                                                                totalsize = totalsize + doc("size")
+                                                                totalsize = totalsize + revdoc("size")
 
                                                             Else
                                                                 ' reset exportdocready flag

@@ -240,6 +240,9 @@ Partial Public Class Form1
                             WriteException("WARNING: Path exceeds the Windows MAX_PATH limit of 260 characters even after moving to Extra folder: " & fullpathname, Nothing, Color.Empty)
                             Return String.Empty
                         End If
+                        If Not Directory.Exists(Path.Combine(wsrootpath, "Extra")) Then
+                            Directory.CreateDirectory(Path.Combine(wsrootpath, "Extra"))
+                        End If
                     End If
                 End If
 

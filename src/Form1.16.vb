@@ -59,8 +59,12 @@ Partial Public Class Form1
                     ' GetResponse throws WebException on an error status. The catch below logs it,
                     ' and the token fields keep their old values because they are assigned only
                     ' after a successful read.
-                    Dim response As HttpWebResponse = DirectCast(webrequest.GetResponse(), HttpWebResponse)
-                    Dim jsonResponse As String = New StreamReader(response.GetResponseStream()).ReadToEnd()
+                    Dim jsonResponse As String
+                    Using response As HttpWebResponse = DirectCast(webrequest.GetResponse(), HttpWebResponse)
+                        Using reader As New StreamReader(response.GetResponseStream())
+                            jsonResponse = reader.ReadToEnd()
+                        End Using
+                    End Using
                     Dim responselist As Object = New JavaScriptSerializer().Deserialize(Of [Object])(jsonResponse)
                     x_auth_token = responselist.Item("access_token")
                     refresh_token = responselist.Item("refresh_token")
@@ -140,7 +144,7 @@ Partial Public Class Form1
                                     ' db "A" and value "7" give container_id=A!7.
                                     search_json = search_json & "&container_id=" & db + "!" + reslist.value
                                 Case = "comments_fulltext"
-                                    search_json = search_json & "&comments=" & reslist.value
+                                    search_json = search_json & "&comments=" & Uri.EscapeDataString(CStr(reslist.value))
                                 Case = "docnum"
                                     search_json = search_json & "&document_number=" & reslist.value
                                 Case = "version"
@@ -163,7 +167,7 @@ Partial Public Class Form1
                                 Case = "documents_only"
                                     search_json &= "&exclude_emails=true"
                                 Case = "fulltext"
-                                    search_json = search_json & "&anywhere=" & reslist.value
+                                    search_json = search_json & "&anywhere=" & Uri.EscapeDataString(CStr(reslist.value))
                                 Case Else
                                     search_json = search_json & "&" & reslist.key & "=" & reslist.value
                             End Select

@@ -192,6 +192,7 @@ Partial Public Class Form1
                                         If httpResponse.StatusCode = Net.HttpStatusCode.Forbidden Then
                                             WriteException("User has insufficient rights to export this document", NewExceptionItem, Color.DarkOrange)
                                         End If
+                                        httpResponse.Close()
                                     End If
                                     Application.DoEvents()
                                 End Try
@@ -261,6 +262,7 @@ Partial Public Class Form1
                                         ' The hash is fed block by block during the write, so the
                                         ' file never has to be read back to get its MD5.
                                         Dim hasher As MD5 = If(bolGetMD5, MD5.Create(), Nothing)
+                                        Try
 
                                         Dim bytesReceived As Int32 = responsestream.Read(buffer, 0, 65536 * 20)
                                         Dim totalReceived As Double = 0
@@ -291,6 +293,11 @@ Partial Public Class Form1
                                             strMetadataMD5 = BitConverter.ToString(hasher.Hash).Replace("-", "").ToLower()
                                             hasher.Dispose()
                                         End If
+                                        Finally
+                                            fs.Close()
+                                            responsestream.Close()
+                                            If hasher IsNot Nothing Then hasher.Dispose()
+                                        End Try
                                     End If
 
                                     ' File now exported (everything below is after export logic)

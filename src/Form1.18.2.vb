@@ -150,6 +150,7 @@ Partial Public Class Form1
 					bolHasQuotes = False
 					strQt = ""
 				End If
+				registrykey.Close()
 
 				Dim strMdArr() As String
 				' Each comma-separated entry is "key^header". The data row reads part 0 and the
@@ -456,7 +457,9 @@ Partial Public Class Form1
 				End If
 			End If
 		Catch ex As Exception
-
+			Dim strErrorLineNo As String = GetErrorLine(ex)
+			WriteLog(bolLog, "ERROR: in WriteReportStart: Line number " & strErrorLineNo & " : " & ex.Message)
+			WriteException("ERROR: in WriteReportStart: Line number " & strErrorLineNo & " : " & ex.Message)
 		End Try
 	End Sub
 

@@ -105,7 +105,7 @@ Partial Public Class Form1
                             li.Text = "Metadata recorded " & document("id") & " " & errortext
                             WriteLog(bolLog, "Metadata recorded (document not exported) " & document("id"))
                             bolExport = True
-                            Exit Function
+                            Return bolExport
                         End If
 
                         Dim strFolder As String = Path.GetDirectoryName(strExportFile)
@@ -302,7 +302,7 @@ Partial Public Class Form1
                                         Dim fileTimeModifiedStr As String = ""
 
                                         'get the correct file timestamps for EMAILS
-                                        If document("wstype") = "email" Then
+                                        If document.containskey("wstype") AndAlso document("wstype") = "email" Then
 
                                             Select Case cboEmailCreated.Text
                                                 Case "Email sent date/time"
@@ -413,7 +413,7 @@ Partial Public Class Form1
             bolRetry = True
 
         End Try
-        ' This line is skipped by the Exit Function paths (metadata-only and ZIP failure), so
+        ' This line is skipped by the early-exit paths (metadata-only and ZIP failure), so
         ' those exports log no DEBUG end line.
         If chkDebug.Checked = True Then debug = True : debugTxt = "DEBUG: End of export of document " + document("id") : WriteLog(debug, debugTxt)
         Return bolExport

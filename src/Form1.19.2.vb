@@ -45,10 +45,10 @@ Partial Public Class Form1
         returnValue += "else if(c===60)o+='[';else if(c===62)o+=']';"
         returnValue += "else if(c===34)o+=String.fromCharCode(39);"
         returnValue += "else o+=ch;}"
-        returnValue += "o=o.replace(/[\\r\\n]/g,' ');o=o.trim();o=o.replace(/[.\\s]+$/,'');return o;}"
+        returnValue += "o=o.replace(/[\r\n]/g,' ');o=o.trim();o=o.replace(/[.\s]+$/,'');return o;}"
         returnValue += "function ownName(li){var sp=null;for(var i=0;i<li.children.length;i++){if(li.children[i].className==='folder-name'){sp=li.children[i];break;}}"
         returnValue += "var t='';if(sp){t=sp.textContent;}else{for(var j=0;j<li.childNodes.length;j++){var n=li.childNodes[j];if(n.nodeType===3)t+=n.textContent;}}"
-        returnValue += "return t.replace(/\\s+/g,' ').trim();}"
+        returnValue += "return t.replace(/\s+/g,' ').trim();}"
         ' Walks up to the table of contents root, collecting folder names from the outermost down,
         ' and joins them URL-encoded into a relative path.
         returnValue += "function relPath(li){var parts=[],cur=li;while(cur&&cur.id!=='tableofcontent'){"
@@ -173,6 +173,7 @@ Partial Public Class Form1
                         imagehtml = "<img src=""data:image/png;base64," & base64 & """ alt="""" /> "
                     End Using
                 End Using
+                iconImage.Dispose()
             Else
                 ' Convert the original image to base64
                 Using ms As New MemoryStream()
@@ -254,10 +255,11 @@ Partial Public Class Form1
             ' icon comes from the shell association.
             Dim TempFilePath As String = Path.Combine(tempFolder, "temp" & extension)
             If Not File.Exists(TempFilePath) Then File.Create(TempFilePath).Close()
-            Dim iconImage As Icon = Icon.ExtractAssociatedIcon(TempFilePath)
-            If iconImage IsNot Nothing Then
-                Return iconImage.ToBitmap()
-            End If
+            Using iconImage As Icon = Icon.ExtractAssociatedIcon(TempFilePath)
+                If iconImage IsNot Nothing Then
+                    Return iconImage.ToBitmap()
+                End If
+            End Using
         Catch ex As Exception
             ' Handle errors or return null/defaults
             Return Nothing

@@ -463,7 +463,9 @@ Partial Public Class Form1
                 End If
             End If
         Catch ex As Exception
-
+            Dim strErrorLine As String = GetErrorLine(ex)
+            WriteLog(bolLog, "ERROR: in WriteReportStart: Line number " & strErrorLine & " : " & ex.Message)
+            WriteException("ERROR: in WriteReportStart: Line number " & strErrorLine & " : " & ex.Message)
         End Try
 
     End Sub

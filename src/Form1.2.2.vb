@@ -123,7 +123,7 @@ Partial Public Class Form1
                             ' Custom fields go under the "Custom Fields" submenu and are keyed by
                             ' the lower-cased id, for example custom1.
                             BuildContextSubMenu(SubMenu, row("label"), row("id").ToString.ToLower())
-                        Case Is = "name", Is = "docnum", Is = "version", Is = "extension", Is = "database", Is = "author", Is = "operator", Is = "last_user", Is = "type", Is = "class", Is = "subclass", "default_security"
+                        Case Is = "name", Is = "version", Is = "extension", Is = "database", Is = "author", Is = "operator", Is = "last_user", Is = "type", Is = "class", Is = "subclass", "default_security"
                             ' The menu key here is the lower-cased label, not the id. Labels for
                             ' other fields get their own key mappings below.
                             BuildContextMenu(cmsExportFilenameFormat, row("label"), row("label").ToString.ToLower())
@@ -139,7 +139,7 @@ Partial Public Class Form1
                             BuildContextMenu(cmsExportFilenameFormat, row("label"), "file_edit_date")
                         Case Is = "filecreatedate"
                             BuildContextMenu(cmsExportFilenameFormat, row("label"), "file_create_date")
-                        Case Is = "comments"
+                        Case Is = "comment"
                             BuildContextMenu(cmsExportFilenameFormat, row("label"), "comment")
                     End Select
 

@@ -268,6 +268,11 @@ Partial Public Class Form1
         ' queued. It only affects connections opened after this line.
         ServicePointManager.DefaultConnectionLimit = Math.Max(ServicePointManager.DefaultConnectionLimit, 10)
 
+        ucreg.Close()
+        If RegKeyLocalMachine IsNot Nothing Then
+            RegKeyLocalMachine.Close()
+        End If
+
     End Sub
 
     Private Sub Form1_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
@@ -416,6 +421,7 @@ Partial Public Class Form1
                 ' ReadToEnd returns once whoami closes its output.
                 result = objStreamReader.ReadToEnd()
             End Using
+            objProcess.WaitForExit()
 
             result = result.Replace(vbCrLf, "")
             ' Without an "@" the whole output, less line breaks, is returned. Any exception
@@ -427,6 +433,8 @@ Partial Public Class Form1
 
         Catch ex As Exception
             result = ""
+        Finally
+            objProcess.Dispose()
         End Try
 
         Return result

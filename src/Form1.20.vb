@@ -237,6 +237,7 @@ Partial Public Class Form1
                     ' API call to export attachments
                     If chkDebug.Checked = True Then WriteLog(True, "DEBUG: Endpoint=" + customerendpoint & endpointstring)
                     response = request.GetResponse
+                    Using response
                     TrafficOptimisation(response)
 
                     disposition = response.Headers("Content-Disposition")
@@ -268,15 +269,17 @@ Partial Public Class Form1
                             Directory.CreateDirectory(directoryPath)
                         End If
 
-                        fileout = File.OpenWrite(filename)
-                        stream.CopyTo(fileout)
-                        fileout.Close()
+                        fileout = File.Create(filename)
+                        Using fileout
+                            stream.CopyTo(fileout)
+                        End Using
                         ' Reset token expiry to current time + token_expires_seconds
                         token_expiry = DateAdd(DateInterval.Second, token_expires_seconds, Now)
                         ' The file gets the parent document's create and edit dates, not dates of
                         ' the attachment.
                         UpdateFileTimeStamps(filename, document("create_date"), document("edit_date"), document("edit_date"))
                     End If
+                    End Using
 
                     ' write metadata if requested
                     If chkMetadata.Checked Then

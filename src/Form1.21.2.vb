@@ -274,14 +274,17 @@ Partial Public Class Form1
 
         End Try
     End Sub
+    Private metadataSettingsSaved As Boolean
+
     Private Sub SaveMetadataSettings()
 
         Dim Metadata As String = ""
         Dim x As Int16
         Dim lvItem As ListViewItem
+        Dim regkey As RegistryKey = Nothing
+        metadataSettingsSaved = False
 
         Try
-            Dim regkey As RegistryKey
             ' OpenSubKey returns Nothing when the key is missing. The first SetValue then throws,
             ' and the Catch logs it, so nothing is saved.
             regkey = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, True)
@@ -325,10 +328,13 @@ Partial Public Class Form1
             End If
 
             regkey.Close()
+            metadataSettingsSaved = True
 
         Catch ex As Exception
             WriteLog(bolLog, "ERROR: in SaveMetadataSettings: Line number " & GetErrorLine(ex) & " : " & ex.Message)
             WriteExceptionLog("ERROR: in SaveMetadataSettings: Line number " & GetErrorLine(ex) & " : " & ex.Message)
+        Finally
+            If regkey IsNot Nothing Then regkey.Close()
         End Try
 
     End Sub
@@ -338,6 +344,7 @@ Partial Public Class Form1
         Dim aMetadatafield() As String
         Dim lvlItem As ListViewItem
         Dim x As Int16
+        Dim regkey As RegistryKey = Nothing
 
         Try
             If chkDebug.Checked = True Then
@@ -346,7 +353,6 @@ Partial Public Class Form1
 
             ' Cleared before the registry is read, so a missing key or value leaves an empty list.
             lvmSelected.Items.Clear()
-            Dim regkey As RegistryKey
             regkey = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, False)
 
             value = CStr(regkey.GetValue("Metadata", ""))
@@ -388,13 +394,17 @@ Partial Public Class Form1
         Catch ex As Exception
             WriteLog(bolLog, "ERROR: in LoadMetadataSettings: Line number " & GetErrorLine(ex) & " : " & ex.Message)
             WriteExceptionLog("ERROR: in LoadMetadataSettings: Line number " & GetErrorLine(ex) & " : " & ex.Message)
+        Finally
+            If regkey IsNot Nothing Then regkey.Close()
         End Try
 
     End Sub
 
     Private Sub btnSaveMetadata_Click(sender As Object, e As EventArgs) Handles btnSaveMetadata.Click
         SaveMetadataSettings()
-        MessageBox.Show("Metadata settings saved")
+        If metadataSettingsSaved Then
+            MessageBox.Show("Metadata settings saved")
+        End If
     End Sub
 
     Private Sub tsmSearchExport_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsmSearchExport.Click

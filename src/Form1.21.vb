@@ -382,13 +382,16 @@ Partial Public Class Form1
 
     ' Metadata
 
+    Private _metadataSettingsSaved As Boolean
+
     Private Sub SaveMetadataSettings()
         Dim strVal As String
         Dim itmX As ListViewItem
         Dim i As Int16
-        Dim rkReg As Microsoft.Win32.RegistryKey
+        Dim rkReg As Microsoft.Win32.RegistryKey = Nothing
 
         strVal = ""
+        _metadataSettingsSaved = False
         Try
             ' If the key does not exist under HKCU, OpenSubKey returns Nothing and the first
             ' SetValue throws; the error is logged and nothing is saved.
@@ -426,10 +429,15 @@ Partial Public Class Form1
             End If
 
             rkReg.Close()
+            _metadataSettingsSaved = True
         Catch ex As Exception
             Dim errline As String = GetErrorLine(ex)
             WriteLog(bolLog, "ERROR: in SaveMetadataSettings: Line number " & errline & " : " & ex.Message)
             WriteExceptionLog("ERROR: in SaveMetadataSettings: Line number " & errline & " : " & ex.Message)
+        Finally
+            If rkReg IsNot Nothing Then
+                rkReg.Close()
+            End If
         End Try
     End Sub
     Private Sub LoadMetadataSettings()
@@ -495,7 +503,9 @@ Partial Public Class Form1
 
     Private Sub btnSaveMetadata_Click(sender As Object, e As EventArgs) Handles btnSaveMetadata.Click
         SaveMetadataSettings()
-        MessageBox.Show("Metadata settings saved")
+        If _metadataSettingsSaved Then
+            MessageBox.Show("Metadata settings saved")
+        End If
     End Sub
     Private Sub tsmSearchExport_Click(sender As Object, e As EventArgs) Handles tsmSearchExport.Click
         Dim node As TreeNode = Nothing, sourceFolder As TreeNode = Nothing

@@ -117,11 +117,11 @@ Partial Public Class Form1
                                     ' parameter.
                                     strURL = "/libraries/" & libraryid & "/users/" & userid & "/my-matters/subscriptions"
                                     strMatters = RestCall(strURL, "GET", Not bolAborted, "", 1, False, "ExportFromMarkedList")
-                                    ' An aborted REST call ends the whole run at once. No stop
-                                    ' message, summary or report end is written.
+                                    ' An aborted REST call ends the whole run at once. The run
+                                    ' falls through to the stop message, summary and report end.
                                     If bolAborted = True Then
                                         bolProcessing = False
-                                        Exit Sub
+                                        Exit For
                                     End If
                                     ' Each entry under "data" must have a "userid". Every
                                     ' subscribed user's matters are then exported under the
@@ -131,7 +131,7 @@ Partial Public Class Form1
                                         ExportContainer(strURL, "subscription")
                                     Next
                                 Case "subscription"
-                                    WriteReportRow(reportfilename, AllowedLevelValues.Value3, "️🤵 " & userid, "", "", "")
+                                    WriteReportRow(reportfilename, AllowedLevelValues.Value3, "️🤵 " & strCabinet, "", "", "")
                                     strURL = "/libraries/" & libraryid & "/users/" & strCabinet & "/my-matters/children?limit=" & txtNonDocItemLimit.Text.ToString
                                     ExportContainer(strURL, "subscription")
                                 Case "folder", "regular"
@@ -286,6 +286,7 @@ Partial Public Class Form1
             regKey.SetValue("SearchField1", cboSearchField1.Text)
             regKey.SetValue("SearchField2", cboSearchField2.Text)
             regKey.SetValue("SearchField3", cboSearchField3.Text)
+            regKey.Close()
         End If
 
     End Sub
@@ -293,13 +294,14 @@ Partial Public Class Form1
     Private Sub LoadSearchSettings()
 
         Dim regKey As Microsoft.Win32.RegistryKey
-        regKey = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, True)
+        regKey = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, False)
 
         If Not regKey Is Nothing Then
             ' If a value is missing, the combo box is set to an empty string.
             cboSearchField1.Text = regKey.GetValue("SearchField1", "")
             cboSearchField2.Text = regKey.GetValue("SearchField2", "")
             cboSearchField3.Text = regKey.GetValue("SearchField3", "")
+            regKey.Close()
         End If
 
     End Sub

@@ -254,12 +254,12 @@ Partial Public Class Form1
                                 Dim strRequestURI As String = "/libraries/" & libraryid & "/users/" & userid & "/my-matters/subscriptions"
                                 ' One GET lists the subscribed users, then each user's My Matters
                                 ' is exported. An empty "data" array exports nothing. On abort
-                                ' this returns before the ZIP is closed and commands are
-                                ' re-enabled.
+                                ' the export stops, and the remaining items are skipped as for
+                                ' a manual stop.
                                 Dim results = RestCall(strRequestURI, "GET", bolAborted, "", 1, False, "ExportFromMarkedList")
                                 If bolAborted Then
                                     bolProcessing = False
-                                    Exit Sub
+                                    Exit Select
                                 End If
                                 results = results("data")
 
@@ -272,7 +272,7 @@ Partial Public Class Form1
                             ' path.
                             Case "subscription"
 
-                                WriteReportRow(reportfilename, AllowedLevelValues.Value3, "️🤵 " & userid, "")
+                                WriteReportRow(reportfilename, AllowedLevelValues.Value3, "️🤵 " & tagstr, "")
                                 Dim strRequestURI As String = "/libraries/" & libraryid & "/users/" & tagstr & "/my-matters/children?limit=" & txtNonDocItemLimit.Text.ToString
                                 ExportContainer(strRequestURI, "subscription")
 
@@ -444,18 +444,20 @@ Partial Public Class Form1
             regKey2.SetValue("SearchField1", cboSearchField1.Text)
             regKey2.SetValue("SearchField2", cboSearchField2.Text)
             regKey2.SetValue("SearchField3", cboSearchField3.Text)
+            regKey2.Close()
         End If
     End Sub
 
     Private Sub LoadSearchSettings()
 
         Dim regKey2 As RegistryKey
-        regKey2 = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, True)
+        regKey2 = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, False)
         If regKey2 IsNot Nothing Then
             ' A missing value comes back as "" through the GetValue default.
             cboSearchField1.Text = regKey2.GetValue("SearchField1", "")
             cboSearchField2.Text = regKey2.GetValue("SearchField2", "")
             cboSearchField3.Text = regKey2.GetValue("SearchField3", "")
+            regKey2.Close()
         End If
     End Sub
 

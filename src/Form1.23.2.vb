@@ -189,7 +189,7 @@ Partial Public Class Form1
                     Dim csvfile As String = txtCSVFile.Text
                     ' TextFieldParser splits each line on commas and handles quoted fields. Each
                     ' row is read as one array of strings.
-                    Dim parser As New Microsoft.VisualBasic.FileIO.TextFieldParser(csvfile, System.Text.Encoding.UTF7)
+                    Using parser As New Microsoft.VisualBasic.FileIO.TextFieldParser(csvfile, System.Text.Encoding.UTF8)
                     parser.Delimiters = New String() {","}
                     parser.TextFieldType = FileIO.FieldType.Delimited
 
@@ -247,23 +247,23 @@ Partial Public Class Form1
 
                             'do field 1
                             csvtext = GetCSVString(txtSearchField1.Text, csvdata, bolCSVSearchField)
-                            If csvtext <> "" Then
+                            If csvtext <> "" And cboSearchField1.Text <> "" Then
                                 fieldMatch = fieldRegex.Match(cboSearchField1.Text)
-                                strEndpoints = strEndpoints & "&" & fieldMatch.Value.ToString & "=" & csvtext
+                                strEndpoints = strEndpoints & "&" & If(fieldMatch.Length > 0, fieldMatch.Value.ToString, cboSearchField1.Text) & "=" & csvtext
                             End If
 
                             'do field 2
                             csvtext = GetCSVString(txtSearchField2.Text, csvdata, bolCSVSearchField)
-                            If csvtext <> "" Then
+                            If csvtext <> "" And cboSearchField2.Text <> "" Then
                                 fieldMatch = fieldRegex.Match(cboSearchField2.Text)
-                                strEndpoints = strEndpoints & "&" & fieldMatch.Value.ToString & "=" & csvtext
+                                strEndpoints = strEndpoints & "&" & If(fieldMatch.Length > 0, fieldMatch.Value.ToString, cboSearchField2.Text) & "=" & csvtext
                             End If
 
                             'do field 3
                             csvtext = GetCSVString(txtSearchField3.Text, csvdata, bolCSVSearchField)
-                            If csvtext <> "" Then
+                            If csvtext <> "" And cboSearchField3.Text <> "" Then
                                 fieldMatch = fieldRegex.Match(cboSearchField3.Text)
-                                strEndpoints = strEndpoints & "&" & fieldMatch.Value.ToString & "=" & csvtext
+                                strEndpoints = strEndpoints & "&" & If(fieldMatch.Length > 0, fieldMatch.Value.ToString, cboSearchField3.Text) & "=" & csvtext
                             End If
 
                             ' A row runs a search only when at least one search value came from
@@ -321,9 +321,12 @@ Partial Public Class Form1
                             End If
                         Loop
                     End While
+                    End Using
                     lblSearchCount.Text = "Found: " & tvSearch.Nodes.Count.ToString
                 Else
                     WriteLog(bolLog, "CSV File " & txtCSVFile.Text & " does not exist")
+                    MessageBox.Show("CSV File " & txtCSVFile.Text & " does not exist")
+                    lblSearchCount.Text = ""
                 End If
             End If
         Catch ex As Exception

@@ -85,8 +85,6 @@ Partial Public Class Form1
 
     Private Sub ImportHere(ByVal folderid As String, ByVal foldername As String, ByVal isworkspace As Boolean, ByVal foldertype As String, ByVal filesorfolders As String)
 
-        Dim dlg As CommonOpenFileDialog = New CommonOpenFileDialog
-
         Dim bolImportFile As Boolean
 
         Dim strStatusCode As String = ""
@@ -136,6 +134,8 @@ Partial Public Class Form1
         WriteLog(bolLog, "Supervised Import Mode " & chkSupervisedImport.Checked.ToString)
 
         EnableCommands(False)
+
+        Dim dlg As CommonOpenFileDialog = New CommonOpenFileDialog
 
         ' The comparison is on the lower-cased value. Any value other than "files" or "folders"
         ' matches neither case here nor below.
@@ -192,8 +192,8 @@ Partial Public Class Form1
             startTime = DateTime.Now
             calculationThread = New Thread(AddressOf CalculateProgress)
             calculationThread.IsBackground = True
-            calculationThread.Start()
             cancelCalculation = False
+            calculationThread.Start()
 
             Select Case filesorfolders.ToLower
                 Case Is = "files"
@@ -381,6 +381,7 @@ Partial Public Class Form1
             bolProcessing = False
         End If
 
+        dlg.Dispose()
         EnableCommands(True)
 
     End Sub
@@ -419,6 +420,7 @@ Partial Public Class Form1
             Dim strFileExtension As String = ""
             Dim ex As Object = Nothing
 
+            Try
             For Each file In Directory.EnumerateFiles(exdirname)
                 Dim strNonExtendFile As String = FromExtendedPath(file)
                 pbarImport.Value += 1
@@ -472,6 +474,7 @@ Partial Public Class Form1
 
                             If imported Then
                                 filescount += 1
+                                totalimporteddocs += 1
                                 ' filescount is local to this call, so the unlicensed limit counts
                                 ' per folder and every subfolder starts again at zero. Exit For
                                 ' ends only this folder's file loop; its summary is still logged
@@ -485,11 +488,12 @@ Partial Public Class Form1
                                     Exit For
                                 End If
                             End If
-                            If Not imported Then
-
-                                filesskippedfailed += 1
-                            End If
                         Loop
+                        If Not imported Then
+
+                            filesskippedfailed += 1
+                            totalfailedimportededdocs += 1
+                        End If
                     End If
 
                 End If
@@ -515,6 +519,11 @@ Partial Public Class Form1
                 End If
 
             Next
+            Catch exEnum As Exception
+                Dim strError As String = GetErrorLine(exEnum)
+                WriteLog(bolLog, "ERROR: in ImportFolder: Line number " & strError & " : " & exEnum.Message)
+                WriteException("ERROR: in ImportFolder: Line number " & strError & " : " & exEnum.Message, Nothing, Nothing)
+            End Try
 
         End If
     End Sub

@@ -174,8 +174,7 @@ Partial Public Class Form1
         Dim jsSectionItem As Object
         Dim strFolderPath As String = ""
         Dim strdatasourcename As String
-        ' Any exception is swallowed, and the function then returns Nothing rather than an empty
-        ' string.
+        ' Any exception is logged, and the function then returns an empty string.
         Try
 
             strURI = "/libraries/" & document("database") & "/documents/" & document("id") & "/path"
@@ -216,7 +215,9 @@ Partial Public Class Form1
             End If
             Return strFolderPath
         Catch ex As Exception
-
+            WriteLog(bolLog, "ERROR: in GetiManagePath: " & ex.Message)
+            WriteException("ERROR: in GetiManagePath: " & ex.Message, Nothing, Nothing)
+            Return ""
         End Try
 
     End Function
@@ -344,7 +345,7 @@ Partial Public Class Form1
             End Select
 
 
-            strURI = $"{customerendpoint}/libraries/{dbid}/folders/{folderid}/children?name={filename}"
+            strURI = $"{customerendpoint}/libraries/{dbid}/folders/{folderid}/children?name={Uri.EscapeDataString(filename)}"
             js = RestCall(strURI, "GET", Not bolAborted, "", 1, False, "IsDuplicate")
             If bolAborted Then
                 bolProcessing = False
@@ -446,7 +447,7 @@ Partial Public Class Form1
                     strExt = "tiff"
             End Select
 
-            strURI = $"{customerendpoint}/libraries/{dbid}/folders/{folderid}/children?name={filename}"
+            strURI = $"{customerendpoint}/libraries/{dbid}/folders/{folderid}/children?name={Uri.EscapeDataString(filename)}"
             js = RestCall(strURI, "GET", Not bolAborted, "", 1, False, "IsZipDuplicate")
             If bolAborted Then
                 bolProcessing = False

@@ -348,7 +348,7 @@ Partial Public Class Form1
             End Select
 
 
-            url = $"{customerendpoint}/libraries/{libid}/folders/{folderid}/children?name={filename}"
+            url = $"{customerendpoint}/libraries/{libid}/folders/{folderid}/children?name={Uri.EscapeDataString(filename)}"
 
             objRoot = RestCall(url, "GET", bolAborted, "", 1, False, "IsDuplicate")
             If bolAborted = True Then
@@ -448,7 +448,7 @@ Partial Public Class Form1
             End Select
 
 
-            url = $"{customerendpoint}/libraries/{libid}/folders/{folderid}/children?name={filename}"
+            url = $"{customerendpoint}/libraries/{libid}/folders/{folderid}/children?name={Uri.EscapeDataString(filename)}"
 
             objRoot = RestCall(url, "GET", bolAborted, "", 1, False, "IsZipDuplicate")
             If bolAborted = True Then

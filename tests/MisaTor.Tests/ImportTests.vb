@@ -88,14 +88,16 @@ Public Class ImportTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ADuplicateIsSkippedWhenTheCheckIsOn()
-        Dim file = Path.Combine(LocalTree("memo.txt", "same"), "memo.txt")
+    <Theory>
+    <InlineData("memo")>
+    <InlineData("Q&A")>
+    Public Sub ADuplicateIsSkippedWhenTheCheckIsOn(name As String)
+        Dim file = Path.Combine(LocalTree(name & ".txt", "same"), name & ".txt")
         Using server As New WorkServer(), t = Ready(server)
             t.Form.chkCheckForDuplicates.Checked = True
             Assert.True(ImportFile(t, file, "ACTIVE!102"))
             Assert.False(ImportFile(t, file, "ACTIVE!102"))
-            Assert.Single(Items(server, "ACTIVE!102").Where(Function(x) x("name").ToString() = "memo"))
+            Assert.Single(Items(server, "ACTIVE!102").Where(Function(x) x("name").ToString() = name))
             Assert.Equal(1, t.Field("totalduplicatedocs"))
         End Using
     End Sub

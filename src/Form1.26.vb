@@ -379,7 +379,7 @@ Partial Public Class Form1
                                                     If classobj("subclass_required") = True Then
                                                         'check if doc subclass is specified in dictionary
                                                         If Not docProfileFields.ContainsKey("subclass") Then
-                                                            If folderobj("profile").containskey("subclass") Then
+                                                            If folderobj.containskey("profile") AndAlso folderobj("profile").containskey("subclass") Then
                                                                 'add sub class default
                                                                 docProfileFields.Add("subclass", folderobj("profile")("subclass"))
                                                             Else

@@ -1017,6 +1017,9 @@ Partial Public Class Form1
                                                         End Using
                                                     Catch ex As Exception
                                                         Debug.Print(ex.Message)
+                                                        Throw
+                                                    Finally
+                                                        uploadFileStream.Close()
                                                     End Try
                                                 Else
 
@@ -1101,6 +1104,8 @@ Partial Public Class Form1
                                                     TrafficOptimisation(myhttpwebresponse)
                                                     Dim responsereader As StreamReader = New StreamReader(myhttpwebresponse.GetResponseStream, Encoding.UTF8)
                                                     Dim tmpresponse As String = responsereader.ReadToEnd()
+                                                    responsereader.Close()
+                                                    myhttpwebresponse.Close()
                                                     jsonserialiser = New JavaScriptSerializer()
                                                     ' JavaScriptSerializer turns a JSON object into a
                                                     ' string-keyed dictionary, which is what the

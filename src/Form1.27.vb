@@ -138,7 +138,7 @@ Partial Public Class Form1
 
 		Try
 			' limit=250 caps the number of suggestions.
-			strRestURL = customerendpoint & "/libraries/" & libraryid & "/classes?query=" & s & "&limit=250"
+			strRestURL = customerendpoint & "/libraries/" & libraryid & "/classes?query=" & Uri.EscapeDataString(s) & "&limit=250"
 			jsonResponse = RestCall(strRestURL, "GET", bolAborted, "", 1, False, "SearchDocClasses")
 
 			' The list is cleared before the response is checked, so an empty or failed response
@@ -171,7 +171,7 @@ Partial Public Class Form1
 		strRestURL = ""
 
 		Try
-			strRestURL = customerendpoint & "/libraries/" & libraryid & "/users?query=" & s & "&limit=250"
+			strRestURL = customerendpoint & "/libraries/" & libraryid & "/users?query=" & Uri.EscapeDataString(s) & "&limit=250"
 			jsonResponse = RestCall(strRestURL, "GET", bolAborted, "", 1, False, "SearchUsers")
 
 			cbAuthor.Items.Clear()
@@ -373,13 +373,13 @@ Partial Public Class Form1
 
 			If FolderBrowserDialog1.ShowDialog() = DialogResult.OK Then
 				txtExportTo.Text = FolderBrowserDialog1.SelectedPath
-				Dim regkey As RegistryKey
 				' OpenSubKey returns Nothing when the key does not exist. The chosen path is then
 				' shown but not saved.
-				regkey = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, True)
-				If regkey IsNot Nothing Then
-					regkey.SetValue("LastExportLocation", txtExportTo.Text, RegistryValueKind.String)
-				End If
+				Using regkey As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, True)
+					If regkey IsNot Nothing Then
+						regkey.SetValue("LastExportLocation", txtExportTo.Text, RegistryValueKind.String)
+					End If
+				End Using
 			End If
 
 		Catch ex As Exception

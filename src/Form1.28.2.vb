@@ -155,9 +155,9 @@ Partial Public Class Form1
         Dim theurl As String = ""
         Dim jsonresponse As Object
         Try
-            ' At most 250 matching classes are listed. The filter text goes into the query string
-            ' as typed.
-            theurl = customerendpoint + "/libraries/" + libraryid + "/classes?query=" + s + "&limit=250"
+            ' At most 250 matching classes are listed. The filter text is escaped before it goes
+            ' into the query string.
+            theurl = customerendpoint + "/libraries/" + libraryid + "/classes?query=" + Uri.EscapeDataString(s) + "&limit=250"
             jsonresponse = RestCall(theurl, "GET", Not bolAborted, "", 1, False, "SearchDocClasses")
 
             ' The list is emptied before the response is checked. A null response or one without
@@ -189,7 +189,7 @@ Partial Public Class Form1
         Dim theurl As String = ""
         Dim jsonresponse As Object
         Try
-            theurl = customerendpoint + "/libraries/" + libraryid + "/users?query=" + s + "&limit=250"
+            theurl = customerendpoint + "/libraries/" + libraryid + "/users?query=" + Uri.EscapeDataString(s) + "&limit=250"
             jsonresponse = RestCall(theurl, "GET", Not bolAborted, "", 1, False, "SearchUsers")
 
             cbAuthor.Items.Clear()
@@ -321,6 +321,7 @@ Partial Public Class Form1
                 regKey = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, True)
                 If regKey IsNot Nothing Then
                     regKey.SetValue("LastExportLocation", txtExportTo.Text, Microsoft.Win32.RegistryValueKind.String)
+                    regKey.Close()
                 End If
             End If
 
@@ -531,10 +532,12 @@ Partial Public Class Form1
             If strListName <> "" Then
                 regkey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\TorneFen\MisaTor\Marked for Export")
                 If regkey Is Nothing Then regkey = My.Computer.Registry.CurrentUser.CreateSubKey("Software\TorneFen\MisaTor\Marked for Export")
+                regkey.Close()
 
                 regkey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\TorneFen\MisaTor\Marked for Export\" & strListName)
                 ' An existing list with the same name is removed first, so no values from a longer
                 ' earlier list are left behind.
+                If regkey IsNot Nothing Then regkey.Close()
                 If regkey IsNot Nothing Then My.Computer.Registry.CurrentUser.DeleteSubKey("Software\TorneFen\MisaTor\Marked for Export\" & strListName)
                 regkey = My.Computer.Registry.CurrentUser.CreateSubKey("Software\TorneFen\MisaTor\Marked for Export\" & strListName)
 
@@ -547,7 +550,10 @@ Partial Public Class Form1
                 regkey.Close()
             End If
         Catch e As Exception
-
+            Dim strLine As String = GetErrorLine(e)
+            WriteLog(bolLog, "ERROR: in SaveNewList: Line number " & strLine & " : " & e.Message)
+            WriteExceptionLog("ERROR: in SaveNewList: Line number " & strLine & " : " & e.Message)
+            MsgBox("The export list could not be saved: " & e.Message)
         End Try
 
     End Sub
@@ -577,6 +583,7 @@ Partial Public Class Form1
                     ' name.
                     item = OpenSavedListToolStripMenuItem.DropDown.Items.Add(sb, Nothing, menuhandler1)
                 Next
+                regKey.Close()
             End If
 
             'Delete Lists
@@ -587,6 +594,7 @@ Partial Public Class Form1
                 For Each sb In regKey.GetSubKeyNames
                     item = DeleteSavedListToolStripMenuItem.DropDown.Items.Add(sb, Nothing, menuhandler3)
                 Next
+                regKey.Close()
             End If
 
             'Save Lists

@@ -65,6 +65,7 @@ Partial Public Class Form1
                 For Each theKey In theKeys
                     aMenuItem = OpenSavedListToolStripMenuItem.DropDown.Items.Add(theKey, Nothing, handler)
                 Next
+                theReg.Close()
             End If
 
             DeleteSavedListToolStripMenuItem.DropDownItems.Clear()
@@ -74,6 +75,7 @@ Partial Public Class Form1
                 For Each theKey In theKeys
                     aMenuItem = DeleteSavedListToolStripMenuItem.DropDown.Items.Add(theKey, Nothing, handlerDelete)
                 Next
+                theReg.Close()
             End If
 
             SaveListToolStripMenuItem.DropDownItems.Clear()
@@ -236,6 +238,7 @@ Partial Public Class Form1
                     theSearchField = theFields(1).Split("=")(1)
                     txtCSVFile.Text = theSearchField
                     For i = 2 To theFields.Length - 1
+                        If Not theFields(i).Contains("=") Then Continue For
                         aField = theFields(i).Split("=")(0)
                         aSearchText = theFields(i).Split("=")(1)
                         Select Case aField
@@ -319,7 +322,12 @@ Partial Public Class Form1
             theParser.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.Delimited
             ' Only the first record is read. It supplies either the column names or, when there is
             ' no header row, just the column count.
-            theFields = theParser.ReadFields()
+            Try
+                theFields = theParser.ReadFields()
+            Finally
+                theParser.Close()
+            End Try
+            If theFields Is Nothing Then theFields = New String() {}
             If chkFirstRowFieldNames.Checked = True Then
                 For Each aField In theFields
                     theList = lvCSVImportFieldMappings.Items.Add(aField)

@@ -62,6 +62,7 @@ Partial Public Class Form1
                     ' The old subkey is deleted before being recreated, so a shorter list leaves
                     ' no stale numbered values from the previous save.
                     If Not regKey Is Nothing Then
+                        regKey.Close()
                         'delete existing key
                         My.Computer.Registry.CurrentUser.DeleteSubKey("Software\TorneFen\MisaTor\Marked for Export\" + sender.text)
                     End If
@@ -133,8 +134,8 @@ Partial Public Class Form1
                 ' comma leaves every field cleared.
                 If search.Contains(",") Then
                     Dim terms() As String = search.Split(",")
-                    cbxDatabases.Text = terms(0).Split("=")(1)
-                    Dim savedFileName As String = terms(1).Split("=")(1)
+                    cbxDatabases.Text = TermValue(terms(0))
+                    Dim savedFileName As String = TermValue(terms(1))
                     txtCSVFile.Text = savedFileName
 
                     Dim fieldname As String
@@ -144,7 +145,7 @@ Partial Public Class Form1
                         fieldname = terms(termIndex).Split("=")(0)
                         ' Only the text between the first and second "=" of a term is kept as its
                         ' value.
-                        fieldvalue = terms(termIndex).Split("=")(1)
+                        fieldvalue = TermValue(terms(termIndex))
 
                         Select Case fieldname
                             Case "name_or_description"
@@ -189,6 +190,12 @@ Partial Public Class Form1
         Return caption
     End Function
 
+    Private Function TermValue(term As String) As String
+        Dim parts() As String = term.Split("=")
+        If parts.Length > 1 Then Return parts(1)
+        Return ""
+    End Function
+
     Private Sub btnSelectCSVImportFile_Click(sender As Object, e As EventArgs) Handles btnSelectCSVImportFile.Click
         Dim openFileDialog1 As New OpenFileDialog()
         Try
@@ -220,7 +227,7 @@ Partial Public Class Form1
             Me.lvCSVImportFieldMappings.Items.Clear()
             Me.cboFolderMetadataField.Items.Clear()
             WriteLog(bolLog, "Importing using CSV File " + Me.txtCSVImportFile.Text)
-            Dim saveList As New Microsoft.VisualBasic.FileIO.TextFieldParser(Me.txtCSVImportFile.Text, System.Text.Encoding.UTF7)
+            Using saveList As New Microsoft.VisualBasic.FileIO.TextFieldParser(Me.txtCSVImportFile.Text, System.Text.Encoding.UTF8)
             Dim currentRow As String()
             ' An empty delimiter box falls back to a comma.
             If Not Me.cboDelimiterImport.Text = "" Then
@@ -230,6 +237,7 @@ Partial Public Class Form1
             saveList.TextFieldType = FieldType.Delimited
             ' Only the first row is read, and it sets one mapping row per column.
             currentRow = saveList.ReadFields
+            If currentRow Is Nothing Then Exit Sub
             If Me.chkFirstRowFieldNames.Checked Then
                 'use fieldnames from first line in itemx
                 For Each itemz In currentRow
@@ -258,6 +266,7 @@ Partial Public Class Form1
                     Me.cboFolderMetadataField.Items.Add(index.ToString)
                 Next
             End If
+            End Using
         End If
     End Sub
 

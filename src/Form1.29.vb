@@ -107,16 +107,20 @@ Partial Public Class Form1
                     End If
 
                     Dim parser As Microsoft.VisualBasic.FileIO.TextFieldParser = OpenCSVParser(txtCSVImportFile.Text)
-                    parser.Delimiters = {strSeparator}
-                    parser.TextFieldType = FileIO.FieldType.Delimited
-                    parser.HasFieldsEnclosedInQuotes = True
+                    Try
+                        parser.Delimiters = {strSeparator}
+                        parser.TextFieldType = FileIO.FieldType.Delimited
+                        parser.HasFieldsEnclosedInQuotes = True
 
-                    If chkFirstRowFieldNames.Checked = True Then
-                        ReadData = parser.ReadFields()
-                        totalrows = System.IO.File.ReadAllLines(txtCSVImportFile.Text).Length - 1
-                    Else
-                        totalrows = System.IO.File.ReadAllLines(txtCSVImportFile.Text).Length
-                    End If
+                        If chkFirstRowFieldNames.Checked = True Then
+                            ReadData = parser.ReadFields()
+                            totalrows = System.IO.File.ReadAllLines(txtCSVImportFile.Text).Length - 1
+                        Else
+                            totalrows = System.IO.File.ReadAllLines(txtCSVImportFile.Text).Length
+                        End If
+                    Finally
+                        parser.Close()
+                    End Try
                     Dim filedcount As Integer
                     ' The position of a mapping item is taken as the CSV column index. If several
                     ' items carry the same role, the last one wins.
@@ -257,8 +261,8 @@ Partial Public Class Form1
                         If i = versionfield Then
                             ' The version column is typed Integer, so a non-numeric version fails
                             ' when the row is filled and is recorded as a bad row. Versions such
-                            ' as "01" and "1" become the same number. Columns are only created
-                            ' when there is a header row.
+                            ' as "01" and "1" become the same number. Without a header row,
+                            ' columns are created from the data rows.
                             dt.Columns.Add(New DataColumn(headers(i), GetType(Integer)))
                         Else
                             dt.Columns.Add(New DataColumn(headers(i), GetType(String)))
@@ -281,7 +285,7 @@ Partial Public Class Form1
                 Dim currentRow As String() = ReadCSVRecord(parser, csvLineNumber, csvRowFailReason, csvRowFailMessage)
 
                 If csvRowFailReason = "" Then
-                    If dt.Columns.Count > 0 Then
+                    If chkFirstRowFieldNames.Checked AndAlso dt.Columns.Count > 0 Then
                         ' Field counts can only be checked when a header row defined the columns.
                         csvRowFailReason = CheckCSVFieldCount(currentRow, dt.Columns.Count)
                     End If
@@ -290,6 +294,9 @@ Partial Public Class Form1
                 If csvRowFailReason = "" Then
                     Try
                         ' Add data row
+                        Do While dt.Columns.Count < currentRow.Length
+                            dt.Columns.Add(New DataColumn("Column" & (dt.Columns.Count + 1), If(dt.Columns.Count = versionfield, GetType(Integer), GetType(String))))
+                        Loop
                         Dim dataRow As DataRow = dt.NewRow()
                         For i As Integer = 0 To currentRow.Length - 1
                             ' Values are trimmed before storing, so " 2 " converts to version 2
@@ -399,7 +406,7 @@ Partial Public Class Form1
 
                 ' Sorting by ID and then version puts every version of a document together with
                 ' the lowest version first, which the sLastId check below depends on. The version
-                ' column is Integer when there is a header row, so 10 sorts after 9.
+                ' column is Integer, so 10 sorts after 9.
                 dt.DefaultView.Sort = sort
 
                 Dim sortedtable As DataTable = dt.DefaultView.ToTable

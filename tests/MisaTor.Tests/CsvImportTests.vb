@@ -5,6 +5,7 @@ Imports System.IO.Compression
 Public Class CsvImportTests
 
     Private dir As String = Path.Combine(Path.GetTempPath(), "csv" & Guid.NewGuid().ToString("N"))
+    Private header As Boolean = True
 
     ''' <summary>
     ''' Writes the rows' files (none for "missing*") and the CSV File,Name,Type,Folder,DocId,Version, signs
@@ -16,14 +17,14 @@ Public Class CsvImportTests
         For Each r In rows.Select(Function(x) x.Split(","c)).Where(Function(x) Not x(0).StartsWith("missing") AndAlso Not x(0).EndsWith(".zip"))
             File.WriteAllText(Path.Combine(dir, r(0)), "Content of " & r(0) & " for " & r(1))
         Next
-        File.WriteAllLines(Path.Combine(dir, "list.csv"), {"File,Name,Type,Folder,DocId,Version"}.Concat(rows.Select(Function(x) Path.Combine(dir, x) & New String(","c, 5 - x.Count(Function(c) c = ","c)))))
+        File.WriteAllLines(Path.Combine(dir, "list.csv"), {"File,Name,Type,Folder,DocId,Version"}.Take(If(header, 1, 0)).Concat(rows.Select(Function(x) Path.Combine(dir, x) & New String(","c, 5 - x.Count(Function(c) c = ","c)))))
         t.Connect(server, "mbrown", "secret2")
         Map(t, {"<PATHANDFILENAME>", "name", "type", "", "ID", "Version"}.Take(If(versions, 6, 4)).ToArray())
         t.Form.tvMyMatters.SelectedNode = t.Form.tvMyMatters.Nodes(0).Nodes.Cast(Of TreeNode).First(Function(n) CStr(n.Tag) = "ACTIVE!100")
         t.Form.ImportFromCSVToolStripMenuItem.PerformClick()
         t.Form.TabControl2.SelectedTab = t.Form.tabCSVFolders
         t.Form.rbAddDocsBasedonMetadataMap.Checked = True
-        t.Form.cboFolderMetadataField.Text = "Folder"
+        t.Form.cboFolderMetadataField.Text = If(header, "Folder", "4")
         t.Form.btnGetCSVMetadata.PerformClick()
         t.Form.cbDocClass.Text = "DOC"
         t.Form.cbAuthor.Text = "MBROWN"
@@ -33,6 +34,7 @@ Public Class CsvImportTests
     Private Sub Map(t As TestForm, fields As String())
         t.Form.TabControl1.SelectedTab = t.Form.tabImportCSV
         t.Form.txtCSVImportFile.Text = Path.Combine(dir, "list.csv")
+        t.Form.chkFirstRowFieldNames.Checked = header
         t.Call("ReadCSVImportFile")
         t.Call("ctmImportCSVFieldMappings_Opening", t.Form.ctmImportCSVFieldMappings, New CancelEventArgs())
         For Each m In fields.Select(Function(f, i) Tuple.Create(i, f)).Where(Function(x) x.Item2 <> "")
@@ -65,8 +67,11 @@ Public Class CsvImportTests
         Return t.Form.lvProgress.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToArray()
     End Function
 
-    <Fact>
-    Public Sub RunImportFilesEachRowWithItsProfileAndVersionsInTheMappedFolders()
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub RunImportFilesEachRowWithItsProfileAndVersionsInTheMappedFolders(withHeader As Boolean)
+        header = withHeader
         Using server As New WorkServer(), t As New TestForm()
             Prepare(t, server, True, "a1.txt,Memo A,ANSI,Letters,A,1", "b1.txt,Note B,ANSI,Misc,B,1", "a2.txt,Memo A,ANSI,Letters,A,2")
             Assign(t, "Letters", "Correspondence\Letters")

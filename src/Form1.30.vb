@@ -47,6 +47,8 @@ Partial Public Class Form1
         totalimporteddocs = 0
         totalskippedimportededdocs = 0
         totalsize = 0
+        csvFailedRowCount = 0
+        csvNotProcessedRowCount = 0
 
         Try
 
@@ -386,7 +388,7 @@ Partial Public Class Form1
         csvFailedReasonFile = Path.Combine(directory, fileName & "_failed_" & stamp & "_reasons.csv")
         csvFailedHeader = header
         csvFailedDelim = delim
-        ' The counts are reset only here, so they are reset only when a capture starts.
+        ' The counts are reset here and at the start of each import.
         csvFailedRowCount = 0
         csvNotProcessedRowCount = 0
     End Sub

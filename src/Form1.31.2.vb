@@ -533,7 +533,7 @@ Partial Public Class Form1
                                 AddCSVToProfile(boltest, "custom29", imgfields("custom29"), metadefaults("custom29"), metadatahash, workspace("database"))
                             End If
                             If imgfields.ContainsKey("custom30") = True Then
-                                AddCSVToProfileParentChild(boltest, "custom30", imgfields("custom30"), metadefaults("custom30"), imgfields("custom30"), metadefaults("custom30"), metadatahash, workspace("database"))
+                                AddCSVToProfileParentChild(boltest, "custom30", imgfields("custom30"), metadefaults("custom30"), imgfields("custom29"), metadefaults("custom29"), metadatahash, workspace("database"))
                             End If
 
                             ' In test mode returnvalue stays Nothing, so only the preview messages

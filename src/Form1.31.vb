@@ -593,7 +593,7 @@ Partial Public Class Form1
                             If rowmetadata.ContainsKey("custom11") Then AddCSVToProfile(boltest, "custom11", rowmetadata("custom11"), rowmetadatadefaults("custom11"), objMetadata, Workspace("database"))
                             If rowmetadata.ContainsKey("custom12") Then AddCSVToProfile(boltest, "custom12", rowmetadata("custom12"), rowmetadatadefaults("custom12"), objMetadata, Workspace("database"))
                             If rowmetadata.ContainsKey("custom29") Then AddCSVToProfile(boltest, "custom29", rowmetadata("custom29"), rowmetadatadefaults("custom29"), objMetadata, Workspace("database"))
-                            If rowmetadata.ContainsKey("custom30") Then AddCSVToProfileParentChild(boltest, "custom30", rowmetadata("custom30"), rowmetadatadefaults("custom30"), rowmetadata("custom30"), rowmetadatadefaults("custom30"), objMetadata, Workspace("database"))
+                            If rowmetadata.ContainsKey("custom30") Then AddCSVToProfileParentChild(boltest, "custom30", rowmetadata("custom30"), rowmetadatadefaults("custom30"), rowmetadata("custom29"), rowmetadatadefaults("custom29"), objMetadata, Workspace("database"))
 
                             ' On a test run nothing is uploaded and the row returns Nothing.
                             If Not boltest Then response = CSVImportDoc(starterfolderid, Workspace, workspaceid, extendeddocfilepath, objMetadata, versionimporttype, docnum, version)

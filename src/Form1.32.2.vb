@@ -236,9 +236,9 @@ Partial Public Class Form1
                             ' This joins the checked rows as Tag=value pairs. For example, tags
                             ' CLIENT and MATTER with values 55 and 1234 give
                             ' CLIENT=55&MATTER=1234.
-                            csvfieldsearchstring = lvItem.Tag + "=" + csvfields(itemcount)
+                            csvfieldsearchstring = lvItem.Tag + "=" + Uri.EscapeDataString(csvfields(itemcount))
                         Else
-                            csvfieldsearchstring = csvfieldsearchstring + ("&" + lvItem.Tag + "=" + csvfields(itemcount))
+                            csvfieldsearchstring = csvfieldsearchstring + ("&" + lvItem.Tag + "=" + Uri.EscapeDataString(csvfields(itemcount)))
                         End If
                     End If
                 End If
@@ -253,7 +253,7 @@ Partial Public Class Form1
                     Return Nothing
                 End If
             Else
-                callstring = "/libraries/" & databasename & "/workspaces?paging_mode=standard_cursor&sort_order=asc&total=true&limit=10&" & csvfieldsearchstring
+                callstring = "/libraries/" & Uri.EscapeDataString(databasename) & "/workspaces?paging_mode=standard_cursor&sort_order=asc&total=true&limit=10&" & csvfieldsearchstring
                 WSResults = RestCall(callstring, "GET", Not bolAborted, "", 1, False, "FindWorkspace")
                 If bolAborted = True Then
                     bolProcessing = False
@@ -339,7 +339,7 @@ Partial Public Class Form1
                         lvCSVFolderMappings.Items.Clear()
                     End If
                     WriteLog(bolLog, "Extracting unique metadata values " & cboFolderMetadataField.Text & " from CSV file " & txtCSVImportFile.Text)
-                    Dim st As New Microsoft.VisualBasic.FileIO.TextFieldParser(txtCSVImportFile.Text, System.Text.Encoding.UTF7)
+                    Using st As New Microsoft.VisualBasic.FileIO.TextFieldParser(txtCSVImportFile.Text, System.Text.Encoding.UTF7)
                     If cboDelimiterImport.Text <> "" Then
                         delim = cboDelimiterImport.Text
                     End If
@@ -378,6 +378,7 @@ Partial Public Class Form1
                             WriteExceptionLog("ERROR: parsing row :" & st.ErrorLine)
                         End Try
                     End While
+                    End Using
                     'add new folder names to folder listview, check for existing folder names
                     For i As Integer = 0 To newfolderlist.Count - 1
                         Dim existingfolder As Boolean = False
@@ -399,7 +400,8 @@ Partial Public Class Form1
                 End If
             End If
         Catch ex As Exception
-
+            WriteLog(bolLog, "ERROR: in btnGetCSVMetadata_Click: " & ex.Message)
+            MessageBox.Show("Unable to extract folder values: " & ex.Message)
         End Try
     End Sub
 

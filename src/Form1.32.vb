@@ -351,9 +351,9 @@ Partial Public Class Form1
                         objLibID = item.SubItems(2).Text
                     Else
                         If sMetadataClause = "" Then
-                            sMetadataClause = item.Tag + "=" + csvfields(wscnt)
+                            sMetadataClause = item.Tag + "=" + System.Uri.EscapeDataString(csvfields(wscnt))
                         Else
-                            sMetadataClause += "&" + item.Tag + "=" + csvfields(wscnt)
+                            sMetadataClause += "&" + item.Tag + "=" + System.Uri.EscapeDataString(csvfields(wscnt))
                         End If
                     End If
                 End If
@@ -469,7 +469,7 @@ Partial Public Class Form1
         Dim csvfields() As String
         Dim uniquefolders As New List(Of String)
         Dim myItem As ListViewItem
-        Dim CSVParser As TextFieldParser
+        Dim CSVParser As TextFieldParser = Nothing
 
         Dim delimiter As String = ","
         Dim bolFound As Boolean
@@ -513,8 +513,8 @@ Partial Public Class Form1
                         'Column header indicated as <01>
                         metadatafieldnumber = CInt(cboFolderMetadataField.Text)
                         ' Without a header row the field is a 1-based column number, so "3"
-                        ' selects index 2. A non-number makes CInt throw, and the outer catch ends
-                        ' the click with nothing shown.
+                        ' selects index 2. A non-number makes CInt throw, and the outer catch reports
+                        ' the error and ends the click.
                         metadatafieldnumber = metadatafieldnumber - 1
                     End If
 
@@ -560,6 +560,15 @@ Partial Public Class Form1
             End If
 
         Catch ex As Exception
+
+            WriteLog(bolLog, "ERROR: in btnGetCSVMetadata_Click: " & ex.Message)
+            MessageBox.Show(ex.Message)
+
+        Finally
+
+            If CSVParser IsNot Nothing Then
+                CSVParser.Close()
+            End If
 
         End Try
 

@@ -54,6 +54,7 @@ Partial Public Class Form1
                 End If
 
             End If
+            If key IsNot Nothing Then key.Close()
         Catch ex As Exception
             Dim lineNumber As String = GetErrorLine(ex)
             WriteLog(bolLog, "ERROR: in btnRunCSVImport_Click: Line number " & lineNumber & " : " & ex.Message)
@@ -170,6 +171,8 @@ Partial Public Class Form1
 
         SaveSettings()
 
+        If tnParent Is Nothing Then Exit Sub
+
         Do While Not tnParent.Parent Is Nothing
             If foldernamebase = "" Then
                 foldernamebase = tnParent.Text
@@ -222,6 +225,7 @@ Partial Public Class Form1
                     strFolderMappingsname = SubFolderKey
                     ItemX = LoadFolderMappingsToolStripMenuItem.DropDown.Items.Add(strFolderMappingsname, Nothing, ClickHandler)
                 Next
+                myreg.Close()
             End If
             SaveFolderMappingsToolStripMenuItem.DropDownItems.Clear()
             SaveFolderMappingsToolStripMenuItem.DropDownItems.Add("Save as new folder mapping", Nothing, ClickHandler2)
@@ -311,9 +315,11 @@ Partial Public Class Form1
                 If myreg Is Nothing Then
                     myreg = My.Computer.Registry.CurrentUser.CreateSubKey(SOFTWARE_REG_ENTRY & "Folder Mappings")
                 End If
+                If myreg IsNot Nothing Then myreg.Close()
                 ' Saving under an existing name replaces that mapping without asking.
                 myreg = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY & "Folder Mappings\" & newmappingname)
                 If Not myreg Is Nothing Then
+                    myreg.Close()
                     My.Computer.Registry.CurrentUser.DeleteSubKey(SOFTWARE_REG_ENTRY & "Folder Mappings\" & newmappingname)
                 End If
                 myreg = My.Computer.Registry.CurrentUser.CreateSubKey(SOFTWARE_REG_ENTRY & "Folder Mappings\" & newmappingname)
@@ -325,6 +331,7 @@ Partial Public Class Form1
                 myreg.Close()
             End If
         Catch ex As Exception
+            MessageBox.Show("Unable to save folder mapping: " & ex.Message)
         End Try
     End Sub
 

@@ -58,6 +58,7 @@ Partial Public Class Form1
                             If txtZipRootImportID.Text = "" Then
                                 MessageBox.Show("Please select the Workspace/Folder to import into")
                                 TabControl1.SelectedTab = TabMyMatters
+                                Exit Sub
                             End If
                             OpenCSVImportSettingsToolStripMenuItem.Enabled = False
                             SaveCSVImportSettingsToolStripMenuItem.Enabled = False
@@ -76,6 +77,7 @@ Partial Public Class Form1
                             If txtPSTRootImportID.Text = "" Then
                                 MessageBox.Show("Please select the Workspace/Folder to import into")
                                 TabControl1.SelectedTab = TabMyMatters
+                                Exit Sub
                             End If
                             OpenCSVImportSettingsToolStripMenuItem.Enabled = False
                             SaveCSVImportSettingsToolStripMenuItem.Enabled = False
@@ -98,8 +100,8 @@ Partial Public Class Form1
     Private Sub btnRunCSVImport_Click(sender As Object, e As EventArgs) Handles btnRunCSVImport.Click
         ' Settings are saved before validation, so they persist even when a check below fails.
         SaveSettings()
+        Dim regKey As Microsoft.Win32.RegistryKey = Nothing
         Try
-            Dim regKey As Microsoft.Win32.RegistryKey
             regKey = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, True)
             If cboDelimiterImport.Text = "" Then
                 MessageBox.Show("Please select a delimiter for the import")
@@ -136,6 +138,8 @@ Partial Public Class Form1
             Dim line As String = GetErrorLine(ex)
             WriteLog(bolLog, "ERROR: in btnRunCSVImport_Click: Line number " & line & " : " & ex.Message)
             WriteException("ERROR: in btnRunCSVImport_Click: Line number " & line & " : " & ex.Message)
+        Finally
+            If Not regKey Is Nothing Then regKey.Close()
         End Try
 
     End Sub
@@ -313,6 +317,7 @@ Partial Public Class Form1
                 For Each strName In regKey.GetSubKeyNames()
                     LoadExportItem = LoadFolderMappingsToolStripMenuItem.DropDown.Items.Add(strName, Nothing, eventOpenHandler)
                 Next
+                regKey.Close()
 
             End If
             SaveFolderMappingsToolStripMenuItem.DropDownItems.Clear()
@@ -392,6 +397,7 @@ Partial Public Class Form1
                     If Not regKey Is Nothing Then
                         ' The subkey is deleted and recreated rather than overwritten, so numbered
                         ' values from an earlier, longer list do not survive.
+                        regKey.Close()
                         My.Computer.Registry.CurrentUser.DeleteSubKey("Software\TorneFen\MisaTor\Folder Mappings\" & sender.text)
                     End If
 
@@ -437,9 +443,11 @@ Partial Public Class Form1
                     regKey = My.Computer.Registry.CurrentUser.CreateSubKey("Software\TorneFen\MisaTor\Folder Mappings")
 
                 End If
+                regKey.Close()
 
                 regKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\TorneFen\MisaTor\Folder Mappings\" & MappingName)
                 If Not regKey Is Nothing Then
+                    regKey.Close()
                     My.Computer.Registry.CurrentUser.DeleteSubKey("Software\TorneFen\MisaTor\Folder Mappings\" & MappingName)
                 End If
 

@@ -82,7 +82,14 @@ Partial Public Class Form1
             If bolLicensedExport = True Or bolLicensedExportPro = True Then
                 ' txtBatchSize must hold an integer. Without either license, doclimitexport keeps
                 ' its earlier value.
-                doclimitexport = CType(txtBatchSize.Text, Integer)
+                Try
+                    doclimitexport = CType(txtBatchSize.Text, Integer)
+                Catch ex As Exception
+                    MessageBox.Show("Please enter a whole number for the batch size")
+                    EnableCommands(True)
+                    bolProcessing = False
+                    Exit Sub
+                End Try
             End If
 
             lvProgress.Items.Clear()
@@ -275,7 +282,9 @@ Partial Public Class Form1
                     rbCSVImportIntoMetadataWorkspaces.Checked = True
             End Select
         Catch ex As Exception
-
+            Dim strLineNumber As String = GetErrorLine(ex)
+            WriteLog(bolLog, "ERROR: in ImportFromZIP: Line number " & strLineNumber & " : " & ex.Message)
+            WriteException("ERROR: in ImportFromZIP: Line number " & strLineNumber & " : " & ex.Message, Nothing, Nothing)
         End Try
 
     End Sub
@@ -403,11 +412,12 @@ Partial Public Class Form1
             Next
 
 
-            If File.Exists(temppath) Then File.Delete(temppath)
         Catch ex As Exception
             Dim strLineNumber As String = GetErrorLine(ex)
             WriteLog(bolLog, "ERROR: in IsZipEncrypted: Line number " & strLineNumber & " : " & ex.Message)
             WriteException("ERROR: in IsZipEncrypted: Line number " & strLineNumber & " : " & ex.Message, Nothing, Nothing)
+        Finally
+            If File.Exists(temppath) Then File.Delete(temppath)
         End Try
 
 

@@ -109,6 +109,12 @@ Partial Public Class Form1
             If bolLicensedExport = True Or bolLicensedExportPro = True Then
                 ' Batch size is read only for licensed exports; otherwise doclimitexport keeps its
                 ' earlier value.
+                If Not Integer.TryParse(txtBatchSize.Text, Nothing) Then
+                    MessageBox.Show("Please enter a valid batch size")
+                    EnableCommands(True)
+                    bolProcessing = False
+                    Exit Sub
+                End If
                 doclimitexport = CInt(txtBatchSize.Text)
             End If
             'Clear progress

@@ -152,10 +152,10 @@ Partial Public Class Form1
             ' Nested archives add their own file counts to this maximum as they are opened.
             pbarImport.Maximum = intTotalFiles
 
+            cancelCalculation = False
             calculationThread = New Thread(AddressOf CalculateProgress)
             calculationThread.IsBackground = True
             calculationThread.Start()
-            cancelCalculation = False
 
             ' Directory entries are skipped; folders are built from the path in each file's key
             ' instead.
@@ -170,12 +170,12 @@ Partial Public Class Form1
                     'if nested zip option ticked and don't trim zip extension, expect child entries in parent zip and child zip folders
                     '(make this as title in this case)
 
-                    If (tvZIPFolders.Nodes(0).Text & strDelimeter & archiveEntry.Key).StartsWith(strsourcefolder) Then
+                    If (tvZIPFolders.Nodes(0).Text & strDelimeter & archiveEntry.Key).StartsWith(strsourcefolder & strDelimeter) Then
 
                         ' Only entries under the selected tree node are handled. The root node's
                         ' text is put in front of each key so it can be compared with the node
                         ' path. For example, root "a.zip" and key "docs/x.pdf" give
-                        ' "a.zip/docs/x.pdf", which starts with "a.zip/docs". Skipped entries do
+                        ' "a.zip/docs/x.pdf", which starts with "a.zip/docs/". Skipped entries do
                         ' not move the progress bar.
                         pbarImport.Value += 1
 
@@ -201,6 +201,8 @@ Partial Public Class Form1
                         If strFileTitle.Contains(".") Then
                             strFileExtension = strFileTitle.Substring(strFileTitle.LastIndexOf("."))
                             strFileTitle = strFileTitle.Substring(0, strFileTitle.LastIndexOf("."))
+                        Else
+                            strFileExtension = ""
                         End If
 
                         ' GetTempFileName creates an empty file. The entry's own extension is
@@ -390,14 +392,6 @@ Partial Public Class Form1
 
                     End If
 
-                    If IO.File.Exists(strFileName) Then
-                        IO.File.Delete(strFileName)
-                    End If
-
-                    If IO.File.Exists(strTempFile) Then
-                        IO.File.Delete(strTempFile)
-                    End If
-
                 Catch ex As Exception
 
                     ' An error in one entry is logged and the loop goes on with the next entry.
@@ -406,6 +400,16 @@ Partial Public Class Form1
                     'return status message and stop
                     WriteLog(bolLog, "ERROR: in ImportFromHereToolsStripMenuItem - Doc loop (Zip Import): Line number " & errorline & " : " & ex.Message)
                     WriteException("ERROR: in ImportFromHereToolsStripMenuItem - Doc loop (Zip Import): Line number " & errorline & " : " & ex.Message, Nothing, Nothing)
+
+                Finally
+
+                    If IO.File.Exists(strFileName) Then
+                        IO.File.Delete(strFileName)
+                    End If
+
+                    If IO.File.Exists(strTempFile) Then
+                        IO.File.Delete(strTempFile)
+                    End If
 
                 End Try
 
@@ -428,7 +432,7 @@ Partial Public Class Form1
         'this stops the directory structure calculation in its tracks and handles an unattended crash
         cancelCalculation = True
 
-        Archive.Dispose()
+        If Archive IsNot Nothing Then Archive.Dispose()
 
         WriteLog(bolLog, "***************** Import Summary *****************")
 
@@ -480,7 +484,7 @@ Partial Public Class Form1
         'This is recursive and will import multi-level child zip files
 
         Dim currentfolderid As String = startfolderid
-        Dim ziparch As IArchive
+        Dim ziparch As IArchive = Nothing
         Dim delimiter As String = "\"
         Dim strFileName As String = ""
         Dim strFileExtension As String = ""
@@ -554,6 +558,8 @@ Partial Public Class Form1
                 If strFileTitle.Contains(".") Then
                     strFileExtension = strFileTitle.Substring(strFileTitle.LastIndexOf("."))
                     strFileTitle = strFileTitle.Substring(0, strFileTitle.LastIndexOf("."))
+                Else
+                    strFileExtension = ""
                 End If
 
                 strTempFile = IO.Path.GetTempFileName()
@@ -721,6 +727,8 @@ Partial Public Class Form1
             'return status message and stop
             WriteLog(bolLog, "ERROR: in ImportNestedZip: Line number " & errorline & " : " & ex.Message)
             WriteException("ERROR: in ImportNestedZip: Line number " & errorline & " : " & ex.Message, Nothing, Nothing)
+
+            If ziparch IsNot Nothing Then ziparch.Dispose()
 
         End Try
 

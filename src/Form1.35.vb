@@ -111,7 +111,7 @@ Partial Public Class Form1
                         ' The root node text is prepended because tree paths start with the
                         ' archive name while entry keys do not. For example, "data.zip/docs/a.pdf"
                         ' matches a selected path of "data.zip/docs".
-                        If (tvZIPFolders.Nodes(0).Text & "/" & entry.Key).StartsWith(zipfolderpath) Then
+                        If (tvZIPFolders.Nodes(0).Text & "/" & entry.Key).StartsWith(zipfolderpath & "/") Or (tvZIPFolders.Nodes(0).Text & "/" & entry.Key) = zipfolderpath Then
 
 
                             ' Capped because ProgressBar throws if Value exceeds Maximum. Nested
@@ -373,7 +373,7 @@ Partial Public Class Form1
 
                         ' For example, with the extension option checked, "inner.zip" and entry
                         ' "a/b.pdf" give folders "inner/a".
-                        Dim createfolderpath As String = If(chkRemoveZipExtension.Checked, Path.GetFileNameWithoutExtension(nestedzipname), nestedzipname)
+                        Dim createfolderpath As String = If(chkRemoveZipExtension.Checked, Path.GetFileNameWithoutExtension(nestedzipname), Path.GetFileName(nestedzipname))
                         If entry.Key.Contains("/") Then
                             createfolderpath = (createfolderpath & "/" & entry.Key.Substring(0, entry.Key.LastIndexOf("/"))).TrimEnd("/"c)
                         End If
@@ -566,7 +566,9 @@ Partial Public Class Form1
             End Select
 
         Catch ex As Exception
-
+            Dim strError As String = GetErrorLine(ex)
+            WriteLog(bolLog, "ERROR: in ImportFromPST: Line number " & strError & " : " & ex.Message)
+            MessageBox.Show("Unable to set the PST import location: " & ex.Message)
         End Try
 
     End Sub

@@ -87,7 +87,12 @@ Public Class ZipImportTests
             Ready(t, server)
             Target(t, "ACTIVE!103")
             t.Form.ImportFromZIPToolStripMenuItem.PerformClick()
-            t.Form.txtZipFile.Text = MakeZip("case.zip")
+            Dim zip = MakeZip("case.zip")
+            ' A file beside the folder whose name starts with the folder's stays out.
+            Using a = ZipFile.Open(zip, ZipArchiveMode.Update), w As New StreamWriter(a.CreateEntry("docs/subnotes.txt").Open())
+                w.Write("echo")
+            End Using
+            t.Form.txtZipFile.Text = zip
             t.Form.btnReload.PerformClick()
             t.Form.tvZIPFolders.SelectedNode = Node(t, "docs", "sub")
             t.Form.ImportFromHereToolStripMenuItem.PerformClick()

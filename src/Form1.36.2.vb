@@ -71,6 +71,9 @@ Partial Public Class Form1
 
             trvPSTFolders.Nodes.Clear()
 
+            If RDOSession IsNot Nothing AndAlso RDOSession.LoggedOn Then
+                RDOSession.Logoff()
+            End If
             RDOSession = New Redemption.RDOSession
             RDOSession.Logon()
 
@@ -149,7 +152,7 @@ Partial Public Class Form1
 
     Private Sub ImportPSTFolders()
         ' upload documents from PST files
-        Dim rFolder As Redemption.RDOFolder, rnode As TreeNode, lvwitem As ListViewItem, foldercode As String = trvPSTFolders.SelectedNode.Tag,
+        Dim rFolder As Redemption.RDOFolder, rnode As TreeNode, lvwitem As ListViewItem, foldercode As String = trvPSTFolders.SelectedNode?.Tag,
             searchtext As String, parentfolderid As String, pstrootfolderid As String, strtype As String
         Dim delimeter As String = "\", strCode As String = ""
 
@@ -231,6 +234,9 @@ Partial Public Class Form1
             Dim strline As String = GetErrorLine(ex)
             WriteLog(bolLog, "ERROR: in ImportPSTFolders - Main loop (PST Import): Line number " & strline & " : " & ex.Message)
             WriteException("ERROR: in ImportPSTFolders - Main loop (PST Import) Line number " & strline & " : " & ex.Message)
+
+            bolProcessing = False
+            EnableCommands(True)
 
         End Try
 
@@ -408,12 +414,13 @@ Partial Public Class Form1
 
                         End If
 
+                    Catch ex As Exception
+                        totalfailedimportededdocs += 1
+                        WriteLog(bolLog, "ERROR: in ImportPSTFolder - message import (PST Import): " & ex.Message)
+                    Finally
                         If System.IO.File.Exists(strfilename) Then
                             System.IO.File.Delete(strfilename)
                         End If
-
-                    Catch ex As Exception
-
                     End Try
 
                     If bolProcessing = False Then

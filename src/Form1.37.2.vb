@@ -139,7 +139,7 @@ Partial Public Class Form1
     Private Sub SaveReportSettings()
         Dim reg As Microsoft.Win32.RegistryKey
         Try
-            reg = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, True) 'true sets write access 
+            reg = My.Computer.Registry.CurrentUser.CreateSubKey(SOFTWARE_REG_ENTRY) 'opens with write access, creating the key if needed
             If Not reg Is Nothing Then
                 ' An empty box skips the write, so the value already stored stays in place. The
                 ' check boxes and the font are always written.

@@ -246,7 +246,7 @@ Partial Public Class Form1
         Dim regKey As Microsoft.Win32.RegistryKey
 
         Try
-            regKey = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, True)
+            regKey = My.Computer.Registry.CurrentUser.CreateSubKey(SOFTWARE_REG_ENTRY)
 
             If Not regKey Is Nothing Then
                 ' Empty text boxes are not written, so the previously stored value stays in the
@@ -355,6 +355,7 @@ Partial Public Class Form1
         Dim strFoldername As String
         Dim strimageKey As String
 
+        If tvMyMatters.SelectedNode Is Nothing Then Exit Sub
         strFolderID = tvMyMatters.SelectedNode.Tag
         strFoldername = tvMyMatters.SelectedNode.Text
         strimageKey = tvMyMatters.SelectedNode.SelectedImageKey

@@ -510,8 +510,8 @@ Partial Public Class Form1
                                 Continue For
                             Else
                                 Dim cfgType As String = GetConfigType(fileName)
-                                ' Load the control settings unless the cfg is for folder import
-                                If cfgType.ToLower() <> "folderimport" Then
+                                ' Load the control settings only for the types run below
+                                If cfgType.ToLower() = "csvimport" OrElse cfgType.ToLower() = "zipimport" Then
                                     LoadConfigSettings(fileName)
                                 End If
                                 ' ToLower makes the type match case-insensitive.

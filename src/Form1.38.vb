@@ -582,9 +582,9 @@ Partial Public Class Form1
 
             ' Determine config type before loading
             Dim cfgType As String = GetConfigType(cfgPath)
-            ' Files typed folderimport are not loaded. They end in Case Else and are only
-            ' logged as unsupported.
-            If cfgType.ToLower() <> "folderimport" Then
+            ' Only CSV and ZIP import files are loaded. Other types end in the skip branches
+            ' below and are only logged.
+            If cfgType.ToLower() = "csvimport" OrElse cfgType.ToLower() = "zipimport" Then
                 ' Loading overwrites the form's settings, and the imports below read from the
                 ' form. After the run, the form shows the last loaded config.
                 LoadConfigSettings(cfgPath)

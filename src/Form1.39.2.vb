@@ -106,7 +106,7 @@ Partial Public Class Form1
        Dim target = lvBatchImports.GetItemAt(clientPt.X, clientPt.Y)
        Dim insertAt As Integer
        If target Is Nothing Then
-           insertAt = lvBatchImports.Items.Count - 1
+           insertAt = lvBatchImports.Items.Count
        Else
            insertAt = target.Index
            Dim hit = target.GetBounds(ItemBoundsPortion.Entire)

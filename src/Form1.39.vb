@@ -191,6 +191,7 @@ Partial Public Class Form1
     Private Sub lvBatchImports_ItemDrag(sender As Object, e As System.Windows.Forms.ItemDragEventArgs) Handles lvBatchImports.ItemDrag
         _batchDragItem = CType(e.Item, ListViewItem)
         lvBatchImports.DoDragDrop(_batchDragItem, DragDropEffects.Move)
+        _batchDragItem = Nothing
     End Sub
 
     Private Sub lvBatchImports_DragEnter(sender As Object, e As System.Windows.Forms.DragEventArgs) Handles lvBatchImports.DragEnter

@@ -43,7 +43,16 @@ Partial Public Class Form1
                     ' recreate the session using iManage login if user is a member of NRTADMIN group
                     If chkDebug.Checked Then WriteLog(True, "DEBUG: Logging back in with admin scope")
                     Logout()
-                    LoginiManage("admin")
+                    If Not LoginiManage("admin") Then
+                        chkSupervisedImport.Enabled = False
+                        chkSupervisedImport.Checked = False
+                        OpenConfigurationToolStripMenuItem.Enabled = False
+                        SaveConfigurationToolStripMenuItem.Enabled = False
+                        OpenCSVImportSettingsToolStripMenuItem.Enabled = False
+                        OpenZIPImportSettingsToolStripMenuItem.Enabled = False
+                        If Reg IsNot Nothing Then Reg.Close()
+                        Exit Sub
+                    End If
                     chkSupervisedImport.Enabled = True
                     ' Supervised import defaults to on for admins when no value is saved, unlike
                     ' the export and zip options, which default to off.
@@ -187,6 +196,7 @@ Partial Public Class Form1
             LogAssemblies()
             bolAssembliesLogged = True
         End If
+        If Reg IsNot Nothing Then Reg.Close()
     End Sub
 
     ''' <summary>
@@ -293,9 +303,16 @@ Partial Public Class Form1
                             bolResult = False
                         End If
                     Catch ex As Exception
-                        ' Exceptions here are only printed to the debugger; bolResult stays False
-                        ' and the outer handler is not reached.
+                        ' Exceptions here are logged and shown as a failed connection; bolResult
+                        ' stays False and the outer handler is not reached.
                         Debug.Print(ex.Message)
+                        WriteLog(bolLog, "Login Error: Unable to connect to server " & txtServerURL.Text & ": " & ex.Message)
+                        WriteExceptionLog("Login Error: Unable to connect to server " & txtServerURL.Text & ": " & ex.Message)
+                        tsslServer.Text = "Unable to connect to server"
+                        tsslServer.ForeColor = Color.Red
+                        tsslUser.Text = ""
+                        tsslImage.Image = My.Resources.red_cross
+                        bolResult = False
                     End Try
                 ElseIf rbiManage.Checked Then
                     WriteLog(bolLog, "Attempting iManage login")
@@ -474,6 +491,7 @@ Partial Public Class Form1
             If chkDebug.Checked Then WriteLog(True, "DEBUG: Endpoint=" & oauth2tokenendpoint)
             Dim response As WebResponse = request.GetResponse
             Dim responseBodyText As String = New StreamReader(response.GetResponseStream).ReadToEnd()
+            response.Close()
             Dim authenticationResult As Object = New JavaScriptSerializer().Deserialize(Of Object)(responseBodyText)
 
             x_auth_token = authenticationResult("access_token")
@@ -502,10 +520,12 @@ Partial Public Class Form1
                 response = request.GetResponse
             Catch ex As WebException
                 Dim httpResponse As HttpWebResponse = CType(ex.Response, HttpWebResponse)
-                Dim responseText As String
-                Using reader As StreamReader = New StreamReader(httpResponse.GetResponseStream())
-                    responseText = reader.ReadToEnd()
-                End Using
+                Dim responseText As String = ""
+                If httpResponse IsNot Nothing Then
+                    Using reader As StreamReader = New StreamReader(httpResponse.GetResponseStream())
+                        responseText = reader.ReadToEnd()
+                    End Using
+                End If
                 WriteLog(bolLog, "ERROR: " & ex.Message)
                 WriteLog(bolLog, "ERROR: " & responseText)
                 WriteExceptionLog("ERROR: " & ex.Message)
@@ -515,6 +535,8 @@ Partial Public Class Form1
                 TrafficOptimisation(response)
                 Dim sr = New IO.StreamReader(response.GetResponseStream(), System.Text.Encoding.UTF8)
                 responseBodyText = sr.ReadToEnd()
+                sr.Close()
+                response.Close()
                 authenticationResult = New JavaScriptSerializer().Deserialize(Of Object)(responseBodyText)
                 authenticationResult = authenticationResult("data")
 

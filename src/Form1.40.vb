@@ -74,21 +74,25 @@ Partial Public Class Form1
             ' This replaces the process-wide protocol setting, so every later connection from this
             ' process uses TLS 1.2 only.
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-            Dim client As New HttpClient()
-            Dim request As New HttpRequestMessage(HttpMethod.Post, txtServerURL.Text & "/auth/oauth2/token")
-            request.Content = New FormUrlEncodedContent(formFields)
-            Dim response As HttpResponseMessage = Await client.SendAsync(request)
-            Dim responseText As String = response.Content.ReadAsStringAsync().Result
-            ' The parsed object is a dictionary. If the body has no access_token, the lookup
-            ' throws and the catch below handles it.
-            Dim json As Object = New JavaScriptSerializer().Deserialize(Of Object)(responseText)
-            x_auth_token = CStr(json("access_token"))
-            ' This is only reached once a token was stored, so the token and userid always change
-            ' together.
-            userid = "administrator"
-            Debug.Print(response.StatusCode.ToString())
+            Using client As New HttpClient()
+                Dim request As New HttpRequestMessage(HttpMethod.Post, txtServerURL.Text & "/auth/oauth2/token")
+                request.Content = New FormUrlEncodedContent(formFields)
+                Using response As HttpResponseMessage = Await client.SendAsync(request)
+                    Dim responseText As String = response.Content.ReadAsStringAsync().Result
+                    ' The parsed object is a dictionary. If the body has no access_token, the lookup
+                    ' throws and the catch below handles it.
+                    Dim json As Object = New JavaScriptSerializer().Deserialize(Of Object)(responseText)
+                    x_auth_token = CStr(json("access_token"))
+                    ' This is only reached once a token was stored, so the token and userid always change
+                    ' together.
+                    userid = "administrator"
+                    Debug.Print(response.StatusCode.ToString())
+                    Return True
+                End Using
+            End Using
         Catch ex As Exception
             MessageBox.Show(ex.Message)
+            Return False
         End Try
     End Function
 

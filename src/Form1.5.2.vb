@@ -89,6 +89,8 @@ Partial Public Class Form1
 
             sReader = New StreamReader(httpResponse.GetResponseStream, System.Text.Encoding.UTF8)
             json = sReader.ReadToEnd()
+            sReader.Close()
+            httpResponse.Close()
 
             ' Deserialize(Of Object) turns a JSON object into a string-keyed dictionary that is
             ' read late-bound below. A missing key throws and is handled by the Catch block.
@@ -112,6 +114,8 @@ Partial Public Class Form1
 
             sReader = New StreamReader(httpResponse.GetResponseStream, System.Text.Encoding.UTF8)
             json = sReader.ReadToEnd()
+            sReader.Close()
+            httpResponse.Close()
 
             responsecustomerdata = New JavaScriptSerializer().Deserialize(Of Object)(json)
 
@@ -341,7 +345,7 @@ Partial Public Class Form1
 
             End If
 
-            regkey.Close()
+            If regkey IsNot Nothing Then regkey.Close()
 
         Catch ex As Exception
 
@@ -400,7 +404,7 @@ Partial Public Class Form1
                         regkey.SetValue("ServerURL", txtServerURL.Text, RegistryValueKind.String)
                     End If
 
-                    regkey.Close()
+                    If regkey IsNot Nothing Then regkey.Close()
 
                     Return True
 

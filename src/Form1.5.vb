@@ -66,7 +66,16 @@ Partial Public Class Form1
 
                     ' Wipe all current session info out and reconnect with iManage
                     Logout()
-                    LoginiManage("admin")
+                    If Not LoginiManage("admin") Then
+                        chkSupervisedImport.Enabled = False
+                        chkSupervisedImport.Checked = False
+                        OpenConfigurationToolStripMenuItem.Enabled = False
+                        SaveConfigurationToolStripMenuItem.Enabled = False
+                        OpenCSVImportSettingsToolStripMenuItem.Enabled = False
+                        OpenZIPImportSettingsToolStripMenuItem.Enabled = False
+                        localRegistryKey?.Close()
+                        Exit Sub
+                    End If
 
                     chkSupervisedImport.Enabled = True
                     ' A missing SupervisedImportMode value defaults to "Y", so supervised import
@@ -221,6 +230,8 @@ Partial Public Class Form1
             bolAssembliesLogged = True
         End If
 
+        localRegistryKey?.Close()
+
 
     End Sub
     ''' <summary>
@@ -301,7 +312,7 @@ Partial Public Class Form1
 
                     session = WHostFactory.CreateOAuth2Session.Invoke(txtServerURL.Text, client_id)
 
-                    ' An exception in this block is only printed. bolResult keeps its default of
+                    ' An exception in this block is logged and shown in the status bar. bolResult keeps its default of
                     ' False, so the login counts as failed.
                     Try
                         If Not session.IsServerReachable Then
@@ -340,6 +351,12 @@ Partial Public Class Form1
                         End If
                     Catch ex As Exception
                         Debug.Print(ex.Message)
+                        WriteLog(bolLog, "Login Error: Unable to connect to server " & txtServerURL.Text & ": " & ex.Message)
+                        WriteExceptionLog("Login Error: Unable to connect to server " & txtServerURL.Text & ": " & ex.Message)
+                        tsslServer.Text = "Unable to connect to server"
+                        tsslServer.ForeColor = Color.Red
+                        tsslUser.Text = ""
+                        tsslImage.Image = My.Resources.red_cross
                     End Try
 
                 ElseIf rbiManage.Checked Then
@@ -566,6 +583,7 @@ Partial Public Class Form1
             response = DirectCast(http.GetResponse(), System.Net.HttpWebResponse)
 
             responseString = New StreamReader(response.GetResponseStream()).ReadToEnd()
+            response.Close()
 
             obj = New System.Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of Object)(responseString)
             x_auth_token = obj("access_token")
@@ -594,12 +612,14 @@ Partial Public Class Form1
                 response = http.GetResponse()
 
             Catch ex As System.Net.WebException
-                Dim rm As String
+                Dim rm As String = ""
                 Dim r = DirectCast(ex.Response, System.Net.HttpWebResponse)
 
-                Using streamReader As New StreamReader(r.GetResponseStream())
-                    rm = streamReader.ReadToEnd()
-                End Using
+                If r IsNot Nothing Then
+                    Using streamReader As New StreamReader(r.GetResponseStream())
+                        rm = streamReader.ReadToEnd()
+                    End Using
+                End If
                 WriteLog(bolLog, "ERROR: " & ex.Message)
                 WriteLog(bolLog, "ERROR: " & rm)
                 WriteExceptionLog("ERROR: " & ex.Message)
@@ -616,6 +636,8 @@ Partial Public Class Form1
 
                 reader = New StreamReader(response.GetResponseStream(), System.Text.Encoding.UTF8)
                 responseString = reader.ReadToEnd()
+                reader.Close()
+                response.Close()
 
                 'Deserialize JSON-result
                 obj = New System.Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of Object)(responseString)

@@ -52,9 +52,9 @@ Partial Public Class Form1
         ' This pass runs even if the first pass failed, so the admin answer does not depend on the
         ' view settings being loaded.
         Try
-            IsNRTADMINMember = True
+            IsNRTADMINMember = jsonRows("data").length > 0
             ' Starts True so that only a library lacking the group can clear it. With an empty
-            ' library list the loop never runs and the result stays True.
+            ' library list it starts False and stays False.
             For Each jsonRow In jsonRows("data")
                 apicall = "/libraries/" + jsonRow("id") + "/users/" + user + "/groups?alias=NRTADMIN"
                 Dim jsonGroups As Object = RestCall(apicall, "Get", Not bolAborted, "", 1, False, "IsNRTADMINMember")
@@ -107,8 +107,8 @@ Partial Public Class Form1
         jsonBody = ""
         ' The text before the first "!" is taken as the library id, e.g. "LIB1!456" gives "LIB1".
         ' An id without "!" is used whole.
-        folderlibraryid = folderid.Split("!"c)(0)
         Try
+            folderlibraryid = folderid.Split("!"c)(0)
             ' Option Compare Text makes these string cases, and the wstype and folder_type cases
             ' below, match without regard to case.
             Select Case node.ImageKey

@@ -37,9 +37,9 @@ Partial Public Class Form1
         Try
             url = txtServerURL.Text & "/auth/oauth2/token"
             ' The user id and password go through Uri.EscapeDataString so characters such as & or
-            ' = cannot split the query. client_id and client_secret are appended as they stand, so
+            ' = cannot split the form body. client_id and client_secret are appended as they stand, so
             ' they must hold no characters that need escaping.
-            url = url + "?username=" & Uri.EscapeDataString(txtiManageUserID.Text) & "&password=" & Uri.EscapeDataString(txtiManagePassword.Text) & "&grant_type=password&client_id=" & client_id & "&client_secret=" & client_secret
+            Dim postData As String = "username=" & Uri.EscapeDataString(txtiManageUserID.Text) & "&password=" & Uri.EscapeDataString(txtiManagePassword.Text) & "&grant_type=password&client_id=" & client_id & "&client_secret=" & client_secret
             System.Net.ServicePointManager.Expect100Continue = True
             ' This sets the protocol for the whole process, so every later request in the
             ' application is limited to TLS 1.2.
@@ -48,6 +48,11 @@ Partial Public Class Form1
             request.Method = "POST"
             request.Accept = "*/*"
             request.ContentType = "application/x-www-form-urlencoded"
+            Dim postBytes As Byte() = Encoding.UTF8.GetBytes(postData)
+            request.ContentLength = postBytes.Length
+            Using reqStream As Stream = request.GetRequestStream()
+                reqStream.Write(postBytes, 0, postBytes.Length)
+            End Using
             If chkDebug.Checked = True Then
                 WriteLog(True, "DEBUG: Endpoint=" & txtServerURL.Text & "/auth/oauth2/token")
             End If
@@ -55,9 +60,14 @@ Partial Public Class Form1
             ' GetResponse throws a WebException on a non-success status, so a rejected login ends
             ' in the Catch block below.
             response = CType(request.GetResponse(), System.Net.HttpWebResponse)
-            TrafficOptimisation(response)
-            sr = New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
-            responseString = sr.ReadToEnd
+            Try
+                TrafficOptimisation(response)
+                sr = New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
+                responseString = sr.ReadToEnd
+                sr.Close()
+            Finally
+                response.Close()
+            End Try
             ' Deserialize(Of Object) gives a Dictionary(Of String, Object) here. A missing
             ' "access_token" key throws and is handled as a failed login.
             jsonObj = New System.Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of Object)(responseString)
@@ -73,9 +83,14 @@ Partial Public Class Form1
                 WriteLog(True, "DEBUG: Endpoint=" & apiUrl)
             End If
             response = CType(request.GetResponse(), System.Net.HttpWebResponse)
-            TrafficOptimisation(response)
-            sr = New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
-            responseString = sr.ReadToEnd
+            Try
+                TrafficOptimisation(response)
+                sr = New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
+                responseString = sr.ReadToEnd
+                sr.Close()
+            Finally
+                response.Close()
+            End Try
             data = New System.Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of Object)(responseString)
             data = data("data")
             ' For example, customer_id 42 gives "<server>/api/v2/customers/42". LoginWhost fills
@@ -95,6 +110,7 @@ Partial Public Class Form1
             Application.DoEvents()
 
         Catch ex As Exception
+            If TypeOf ex Is WebException AndAlso CType(ex, WebException).Response IsNot Nothing Then CType(ex, WebException).Response.Close()
             WriteLog(bolLog, "ERROR: in LoginiManage2: " & ex.Message)
             WriteExceptionLog("ERROR: in LoginiManage2: " & ex.Message)
             MessageBox.Show("ERROR: Unable to login to server " & txtServerURL.Text)

@@ -336,7 +336,9 @@ Partial Public Class Form1
                 ' the path is shown in the text box but not saved.
                 regkey = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, True)
                 If regkey IsNot Nothing Then
-                    regkey.SetValue("LastExportLocation", txtExportTo.Text, Microsoft.Win32.RegistryValueKind.String)
+                    Using regkey
+                        regkey.SetValue("LastExportLocation", txtExportTo.Text, Microsoft.Win32.RegistryValueKind.String)
+                    End Using
                 End If
             End If
         Catch ex As Exception

@@ -3016,7 +3016,7 @@ Partial Class Form1
         '
         Me.lblDocCounts.AutoSize = True
         Me.lblDocCounts.ForeColor = System.Drawing.Color.Green
-        Me.lblDocCounts.Location = New System.Drawing.Point(3, 460)
+        Me.lblDocCounts.Location = New System.Drawing.Point(3, 430)
         Me.lblDocCounts.Name = "lblDocCounts"
         Me.lblDocCounts.Size = New System.Drawing.Size(0, 13)
         Me.lblDocCounts.TabIndex = 5

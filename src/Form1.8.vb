@@ -330,7 +330,11 @@ Partial Public Class Form1
                 ' location is kept only for this session.
                 regKey = My.Computer.Registry.CurrentUser.OpenSubKey(SOFTWARE_REG_ENTRY, True)
                 If Not regKey Is Nothing Then
-                    regKey.SetValue("LastExportLocation", txtExportTo.Text, RegistryValueKind.String)
+                    Try
+                        regKey.SetValue("LastExportLocation", txtExportTo.Text, RegistryValueKind.String)
+                    Finally
+                        regKey.Close()
+                    End Try
                 End If
             End If
 

@@ -20,11 +20,13 @@ Module LibraryChecks
 
         Dim webView2Key As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey(registryPath64bit, False)
         If webView2Key IsNot Nothing Then
+            webView2Key.Close()
             Return True
         End If
 
         webView2Key = My.Computer.Registry.LocalMachine.OpenSubKey(registryPath32bit, False)
         If webView2Key IsNot Nothing Then
+            webView2Key.Close()
             Return True
         End If
 
@@ -32,6 +34,7 @@ Module LibraryChecks
         ' path.
         webView2Key = My.Computer.Registry.CurrentUser.OpenSubKey(registryPath64bit, False)
         If webView2Key IsNot Nothing Then
+            webView2Key.Close()
             Return True
         End If
 

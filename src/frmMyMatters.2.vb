@@ -39,6 +39,9 @@ Public Class frmMyMatters
             Me.Height = Me.MinimumSize.Height
             tvAddToMyMatters.Visible = False
             btnNewCategory.Visible = False
+            txtCategoryName.Visible = False
+            btnSaveCategory.Visible = False
+            btnCancelCategory.Visible = False
         End If
     End Sub
 
@@ -231,11 +234,12 @@ Public Class frmMyMatters
                 ' The node is built from the response's data.name and data.id, and the tree is not
                 ' reloaded.
                 If Not newcat Is Nothing Then
-                    Dim newNode As TreeNode = tvAddToMyMatters.SelectedNode.Nodes.Add(newcat("data")("name"))
+                    Dim parentNodes As TreeNodeCollection = If(tvAddToMyMatters.SelectedNode Is Nothing, tvAddToMyMatters.Nodes, tvAddToMyMatters.SelectedNode.Nodes)
+                    Dim newNode As TreeNode = parentNodes.Add(newcat("data")("name"))
                     newNode.Tag = newcat("data")("id")
                     newNode.ImageKey = "category"
                     newNode.SelectedImageKey = "selectedcategory"
-                    tvAddToMyMatters.SelectedNode.Expand()
+                    If newNode.Parent IsNot Nothing Then newNode.Parent.Expand()
                     ' Selecting the new category makes a following Add place the workspace in it.
                     tvAddToMyMatters.SelectedNode = newNode
                 End If

@@ -120,7 +120,9 @@ Partial Public Class Form1
 						End If
 					Else
 						'cursor for next batch
+						strLastCursor = ""
 						If objJSON.containskey("cursor") Then strLastCursor = objJSON("cursor")
+						If strLastCursor = "" Then bolMoreData = False
 
 						' This replaces the whole response with its results array, so the cursor
 						' has to be read before this line.
@@ -243,7 +245,9 @@ Partial Public Class Form1
 									End If
 								Else
 									'cursor for next batch
+									strLastCursor = ""
 									If objJSON.containskey("cursor") Then strLastCursor = objJSON("cursor")
+									If strLastCursor = "" Then bolMoreData = False
 
 									objJSON = objJSON("data")("results")
 									Try

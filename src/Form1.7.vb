@@ -95,8 +95,8 @@ Partial Public Class Form1
                 End If
             Next
             ' This is reached only when every library passed. An empty library list also reaches
-            ' it and gives True.
-            bolIsMember = True
+            ' it and gives False.
+            bolIsMember = json("data").length > 0
         Catch ex As Exception
             Dim errLine As String = GetErrorLine(ex)
             WriteLog(bolLog, "ERROR: in IsNRTAdminMember checking NRTADMIN group membership: Line number " + errLine + " : " + ex.Message)

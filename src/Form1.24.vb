@@ -443,12 +443,12 @@ Partial Public Class Form1
                                     Exit For
                                 End If
                             End If
-                            ' This sits inside the retry loop, so every failed attempt counts, not
-                            ' every file.
-                            If bolImportStatus = False Then
-                                intFailCount += 1
-                            End If
                         End While
+                        ' Counted once per file after all attempts, not once per attempt.
+                        If bolImportStatus = False Then
+                            intFailCount += 1
+                            totalfailedimportededdocs += 1
+                        End If
                     End If
                 End If
             Next

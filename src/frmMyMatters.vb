@@ -40,6 +40,7 @@ Public Class frmMyMatters
             Me.Height = Me.MinimumSize.Height
             tvAddToMyMatters.Visible = False
             btnNewCategory.Visible = False
+            Call HideNewCategory()
         End If
     End Sub
 

@@ -142,24 +142,24 @@ Public Module Api
         Select Case If(g, "")
             Case "password"
                 Dim u As JObject = Nothing
-                If Not Users.TryGetValue(If(Get1(f, "username"), ""), u) OrElse S(u, "password") <> Get1(f, "password") Then
+                If Not Users.TryGetValue(If(FormField(f, "username"), ""), u) OrElse S(u, "password") <> FormField(f, "password") Then
                     Return Resp.Json(New JObject From {{"error", "invalid_grant"}, {"error_description", "Invalid username or password"}}, 400)
                 End If
                 user = S(u, "id")
-                scope = If(Get1(f, "scope"), "user")
+                scope = If(FormField(f, "scope"), "user")
                 If scope.Equals("admin", StringComparison.OrdinalIgnoreCase) AndAlso
                    Not Seed("groups").Any(Function(gr) S(gr, "id") = "NRTADMIN" AndAlso Strs(gr("members")).Contains(user, StringComparer.OrdinalIgnoreCase)) Then
                     Return Resp.Json(New JObject From {{"error", "invalid_scope"}, {"error_description", "The admin scope is for members of NRTADMIN only"}}, 400)
                 End If
             Case "trusted"
                 ' The desktop host's sign-in as the machine's user: the user whose windows_user it is.
-                Dim u = Users.Values.FirstOrDefault(Function(x) String.Equals(S(x, "windows_user"), Get1(f, "username"), StringComparison.OrdinalIgnoreCase))
+                Dim u = Users.Values.FirstOrDefault(Function(x) String.Equals(S(x, "windows_user"), FormField(f, "username"), StringComparison.OrdinalIgnoreCase))
                 If u Is Nothing Then Return Resp.Json(New JObject From {{"error", "invalid_grant"}, {"error_description", "No user for this Windows account"}}, 400)
                 user = S(u, "id")
                 scope = "user"
             Case "refresh_token"
                 Dim old As Session = Nothing
-                If Not Refreshes.TryGetValue(If(Get1(f, "refresh_token"), ""), old) Then
+                If Not Refreshes.TryGetValue(If(FormField(f, "refresh_token"), ""), old) Then
                     Return Resp.Json(New JObject From {{"error", "invalid_grant"}, {"error_description", "Unknown or used refresh token"}}, 400)
                 End If
                 Refreshes.Remove(old.Refresh)
@@ -176,7 +176,7 @@ Public Module Api
                                            {"expires_in", Lifetime}, {"scope", scope}})
     End Function
 
-    Private Function Get1(f As Dictionary(Of String, String), k As String) As String
+    Private Function FormField(f As Dictionary(Of String, String), k As String) As String
         Dim v As String = Nothing
         Return If(f.TryGetValue(k, v), v, Nothing)
     End Function

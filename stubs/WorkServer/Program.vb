@@ -23,7 +23,7 @@ Public Class Req
         Dim t = Text().Trim()
         If t = "" Then Return New JObject()
         Try
-            Return CType(ParseJ(t), JObject)
+            Return CType(ParseJson(t), JObject)
         Catch ex As Exception
             Throw New ApiError(400, "InvalidJson", "The request body is not a JSON object")
         End Try
@@ -160,7 +160,7 @@ Public Module Program
                 fileBytes = latin.GetBytes(content)
             ElseIf Regex.IsMatch(headers, "name\s*=\s*""profile""", RegexOptions.IgnoreCase) Then
                 Try
-                    profile = CType(ParseJ(Encoding.UTF8.GetString(latin.GetBytes(content))), JObject)
+                    profile = CType(ParseJson(Encoding.UTF8.GetString(latin.GetBytes(content))), JObject)
                 Catch ex As Exception
                     Throw New ApiError(400, "InvalidJson", "The profile part is not a JSON object")
                 End Try

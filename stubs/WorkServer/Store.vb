@@ -39,7 +39,7 @@ Public Module Store
     Private ReadOnly NextDoc As New Dictionary(Of String, Long)(StringComparer.OrdinalIgnoreCase)
 
     ' ---------- small helpers ----------
-    Public Function ParseJ(text As String) As JToken
+    Public Function ParseJson(text As String) As JToken
         Using r As New JsonTextReader(New StringReader(text)) With {.DateParseHandling = DateParseHandling.None}
             Return JToken.ReadFrom(r)
         End Using
@@ -148,7 +148,7 @@ Public Module Store
 
     ' ---------- loading ----------
     Public Sub Load(path As String)
-        Seed = CType(ParseJ(File.ReadAllText(path)), JObject)
+        Seed = CType(ParseJson(File.ReadAllText(path)), JObject)
         CustomerId = S(Seed("customer"), "id")
         If Seed("token_lifetime_seconds") IsNot Nothing Then Lifetime = CInt(Seed("token_lifetime_seconds"))
         For Each u As JObject In Seed("users")

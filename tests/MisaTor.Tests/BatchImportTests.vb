@@ -1,4 +1,4 @@
-''' <summary>Job 13: batch imports (add, reorder, remove, clear, import now), against the WorkServer stand-in.</summary>
+''' <summary>Batch imports (add, reorder, remove, clear, import now), against the WorkServer stand-in.</summary>
 Public Class BatchImportTests
 
     ''' <summary>Adds a CSV, a ZIP and a folder entry to the batch list, each into Documents of workspace ACTIVE!100.</summary>

@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports Newtonsoft.Json.Linq
 
-''' <summary>Jobs 3-5: the My Workspaces tree, Add to My Matters (frmMyMatters) and the workspace search.</summary>
+''' <summary>The My Workspaces tree, Add to My Matters (frmMyMatters) and the workspace search.</summary>
 Public Class BrowseTests
 
     <Fact>

@@ -1,4 +1,4 @@
-''' <summary>Job 2: Connect with each sign-in option, against the WorkServer stand-in.</summary>
+''' <summary>Connect with each sign-in option, against the WorkServer stand-in.</summary>
 Public Class ConnectTests
 
     <Fact>

@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.IO.Compression
 
-''' <summary>Job 10: CSV import into a workspace: field and folder mappings, check data, run; its settings file.</summary>
+''' <summary>CSV import into a workspace: field and folder mappings, check data, run; its settings file.</summary>
 Public Class CsvImportTests
 
     Private dir As String = Path.Combine(Path.GetTempPath(), "csv" & Guid.NewGuid().ToString("N"))

@@ -5,7 +5,7 @@ Imports System.Text.RegularExpressions
 Imports Microsoft.Win32
 
 ''' <summary>
-''' Jobs 6-8: Export Now from the tree, the search results and the marked list, to folders or ZIP,
+''' Export Now from the tree, the search results and the marked list, to folders or ZIP,
 ''' with its options, the metadata CSV and the HTML report; the marked list; Calculate Export Size
 ''' and Stop. Each test signs in as jsmith against a fresh WorkServer and exports into its own folder.
 ''' </summary>

@@ -3,7 +3,7 @@ Imports System.Net
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
-''' Job 9: import folders and files into a workspace or folder. The menu items open a picker, so
+''' Import folders and files into a workspace or folder. The menu items open a picker, so
 ''' these call what ImportHere calls with the picked paths: ImportFolder and ImportFile.
 ''' </summary>
 Public Class ImportTests

@@ -1,6 +1,6 @@
 Imports System.IO.Compression
 
-''' <summary>Job 12: PST import from a stand-in PST (a ZIP of mailbox folders holding .eml messages).</summary>
+''' <summary>PST import from a stand-in PST (a ZIP of mailbox folders holding .eml messages).</summary>
 Public Class PstImportTests
 
     Private Shared Function MakePst() As String

@@ -1,4 +1,4 @@
-''' <summary>Jobs 14-16: configuration files and options, export reporting settings, licence menu.</summary>
+''' <summary>Configuration files and options, export reporting settings, licence menu.</summary>
 Public Class SettingsTests
 
     Private Shared Function Reg(name As String) As Object

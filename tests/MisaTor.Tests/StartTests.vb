@@ -1,4 +1,4 @@
-''' <summary>Job 1: the main window opens and restores the saved settings.</summary>
+''' <summary>The main window opens and restores the saved settings.</summary>
 Public Class StartTests
 
     <Fact>

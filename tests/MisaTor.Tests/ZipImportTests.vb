@@ -1,6 +1,6 @@
 Imports System.IO.Compression
 
-''' <summary>Job 11: ZIP import (select, browse, reload, import from here; its settings), against the WorkServer stand-in.</summary>
+''' <summary>ZIP import (select, browse, reload, import from here; its settings), against the WorkServer stand-in.</summary>
 Public Class ZipImportTests
 
     Public Shared ReadOnly ZipFiles As New Dictionary(Of String, String) From {

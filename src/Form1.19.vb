@@ -130,7 +130,7 @@ Partial Public Class Form1
             tabExceptions.Text = "Exceptions (" & exceptioncount.ToString & ")"
             ' At most 5000 top-level entries are kept, oldest removed first. The tab count keeps
             ' the running total, so it can exceed the number of visible nodes.
-            If trvExceptions.Nodes.Count >= 5000 Then
+            If trvExceptions.Nodes.Count >= ExceptionMaxNodes Then
                 trvExceptions.Nodes.RemoveAt(0)
             End If
             ' These calls touch the tab and tree controls directly, so callers need to be on the

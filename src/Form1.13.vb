@@ -59,8 +59,8 @@ Partial Public Class Form1
                 System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
                 If retry > 0 Then
-                    ' ProgressTrimRows is 1000, so each retry waits one second.
-                    Thread.Sleep(ProgressTrimRows)
+                    ' Each retry waits one second.
+                    Thread.Sleep(1000)
                     WriteLog(bolLog, "Retrying endpoint: " & endpoint)
                 End If
                 retry += 1

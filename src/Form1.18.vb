@@ -143,11 +143,11 @@ Partial Public Class Form1
                             '//{V3api_root}/libraries/{database}/documents/{id}/download
                             downloadPath = "/libraries/" + document("database") + "/documents/" & document("id") & "/download"
                             Dim downloadRequest As HttpWebRequest = WebRequest.CreateHttp(customerendpoint & downloadPath)
-                            ' Timeout is txtTimeout times ProgressTrimRows milliseconds, e.g. 60
-                            ' and 1000 give 60000 ms. A non-numeric txtTimeout throws into the
+                            ' Timeout is txtTimeout seconds in milliseconds, e.g.
+                            ' 60 gives 60000 ms. A non-numeric txtTimeout throws into the
                             ' outer Catch, which sets bolRetry. ReadWriteTimeout gets the same
                             ' limit so slow body reads are bounded too.
-                            downloadRequest.Timeout = CInt(txtTimeout.Text) * ProgressTrimRows
+                            downloadRequest.Timeout = CInt(txtTimeout.Text) * 1000
                             downloadRequest.ReadWriteTimeout = downloadRequest.Timeout
                             downloadRequest.Method = "GET"
                             downloadRequest.Accept = "application/json"

@@ -208,7 +208,7 @@ Partial Public Class Form1
 
                                             ' Thread.Sleep takes milliseconds and blocks the
                                             ' form's thread while it waits.
-                                            System.Threading.Thread.Sleep(ProgressTrimRows)
+                                            System.Threading.Thread.Sleep(1000)
                                             lvSearch = lvProgress.Items.Add("Retrying import from ZIP " & cleanfilename)
                                             lvSearch.EnsureVisible()
                                             lvSearch.ForeColor = Color.Red
@@ -407,7 +407,7 @@ Partial Public Class Form1
                                 While status <> "201" And status <> "200" And counter < importretrycount
                                     If Not status = "" Then
 
-                                        System.Threading.Thread.Sleep(ProgressTrimRows)
+                                        System.Threading.Thread.Sleep(1000)
                                         lvSearch = lvProgress.Items.Add("Retrying import from ZIP " & cleanfilename)
                                         lvSearch.EnsureVisible()
                                         lvSearch.ForeColor = Color.Red

@@ -547,7 +547,7 @@ Partial Public Class Form1
         ' Only non-empty, non-aborted responses are cached, for five minutes. A failed call also
         ' evicts any older entry for the same URL.
         If objRes IsNot Nothing AndAlso Not bolAborted Then
-            importLookupCache(url) = Tuple.Create(Now.AddMinutes(5), CType(objRes, Object))
+            importLookupCache(url) = Tuple.Create(Now.AddMinutes(ImportLookupCacheMinutes), CType(objRes, Object))
         Else
             importLookupCache.Remove(url)
         End If

@@ -133,7 +133,7 @@ Partial Public Class Form1
                             itm.ForeColor = Color.DarkBlue
                             itm.EnsureVisible()
 
-                            If chkWorkspaceReports.Checked Then
+                            If chkWorkspaceReports.Checked AndAlso Not exportedfolders.Contains(folderid) Then
                                 'set up workspace report
                                 If Not Directory.Exists(exportpath & "\" & tempfolderpath) Then
                                     Directory.CreateDirectory(exportpath & "\" & tempfolderpath)
@@ -161,7 +161,7 @@ Partial Public Class Form1
                             itm.ForeColor = Color.DarkBlue
                             itm.EnsureVisible()
 
-                            If chkWorkspaceReports.Checked Then
+                            If chkWorkspaceReports.Checked AndAlso Not exportedfolders.Contains(folderid) Then
                                 'set up workspace report
                                 If Not Directory.Exists(exportpath & "\" & tempfolderpath) Then
                                     Directory.CreateDirectory(exportpath & "\" & tempfolderpath)
@@ -247,10 +247,12 @@ Partial Public Class Form1
                                 End If
 
                                 ' parse the json result, checking the length of the results
-                                objFolder = objFolder("data")
-                                If objFolder.length = 0 Then
-                                    bolfoldercheck = False
-                                    WriteLog(bolLog, "Skipping empty folder")
+                                If Not objFolder Is Nothing Then
+                                    objFolder = objFolder("data")
+                                    If objFolder.length = 0 Then
+                                        bolfoldercheck = False
+                                        WriteLog(bolLog, "Skipping empty folder")
+                                    End If
                                 End If
                             Else
 

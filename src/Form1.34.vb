@@ -75,8 +75,8 @@ Partial Public Class Form1
     End Sub
 
     Private Sub cbDocSubClass_Leave(sender As Object, e As EventArgs) Handles cbDocSubClass.Leave
-        If Not ValidateMetadata(False, "classes", cbEmailDocClass.Text, libraryid) Then
-            cbEmailDocClass.Text = ""
+        If Not ValidateMetadata(False, "classes/" & cbDocClass.Text & "/subclasses", cbDocSubClass.Text, libraryid) Then
+            cbDocSubClass.Text = ""
         End If
 
     End Sub

@@ -140,6 +140,9 @@ Public Class CsvImportTests
             t.Call("cbAuthor_Leave", t.Form.cbAuthor, EventArgs.Empty)
             t.Call("cbDocClass_Leave", t.Form.cbDocClass, EventArgs.Empty)
             Assert.Equal("|CORR", t.Form.cbAuthor.Text & "|" & t.Form.cbDocClass.Text)
+            t.Form.cbDocSubClass.Text = "NONE"   ' the sub-class is checked, not the e-mail class
+            t.Call("cbDocSubClass_Leave", t.Form.cbDocSubClass, EventArgs.Empty)
+            Assert.Equal("|MAI", t.Form.cbDocSubClass.Text & "|" & t.Form.cbEmailDocClass.Text)
         End Using
     End Sub
 

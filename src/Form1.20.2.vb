@@ -105,7 +105,7 @@ Partial Public Class Form1
                             If Not String.IsNullOrEmpty(targetDir) AndAlso Not Directory.Exists(targetDir) Then
                                 Directory.CreateDirectory(targetDir)
                             End If
-                            currentAttachments = File.OpenWrite(source)
+                            currentAttachments = File.Create(source)
                             stream.CopyTo(currentAttachments)
                             currentAttachments.Close()
 
@@ -113,6 +113,7 @@ Partial Public Class Form1
                             'sometimes, the file modified date cannot be less than the creation date on windows OS, so if that happens lets set them both to edit_date
                             Call UpdateFileTimeStamps(source, CDate(document("create_date")), CDate(document("edit_date")), CDate(document("edit_date")))
                         End If
+                        response1.Close()
 
                         If chkMetadata.Checked = True Then
                             Call WriteMetadata(document, source, "")
@@ -253,8 +254,9 @@ Partial Public Class Form1
         Dim response_stream As Stream = response1.GetResponseStream()
         response_stream.CopyTo(fs)
 
-        ' Close the file stream
+        ' Close the file stream and the response
         fs.Close()
+        response1.Close()
 
         If File.Exists(dummyFile) Then
             Dim filetext As String = File.ReadAllText(dummyFile)

@@ -46,7 +46,7 @@ Partial Public Class Form1
                     ' The delimiter defaults to a comma when the box is empty.
                     If cboDelimiterImport.Text <> "" Then delimiter = cboDelimiterImport.Text
                     Dim MyReader As New Microsoft.VisualBasic.FileIO.TextFieldParser _
-                       (txtCSVImportFile.Text, System.Text.Encoding.UTF7)
+                       (txtCSVImportFile.Text, System.Text.Encoding.UTF8)
                     MyReader.Delimiters = New String() {delimiter}
                     MyReader.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.Delimited
                     MyReader.HasFieldsEnclosedInQuotes = True
@@ -405,7 +405,7 @@ Partial Public Class Form1
                 Else
                     If cboDelimiterImport.Text <> "" Then recordkey = cboDelimiterImport.Text
                     WriteLog(bolLog, "CSV Import delimiter = " & recordkey)
-                    Dim parser As New Microsoft.VisualBasic.FileIO.TextFieldParser(txtCSVImportFile.Text, System.Text.Encoding.UTF7)
+                    Dim parser As New Microsoft.VisualBasic.FileIO.TextFieldParser(txtCSVImportFile.Text, System.Text.Encoding.UTF8)
                     parser.Delimiters = New String() {recordkey}
                     parser.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.Delimited
                     If chkFirstRowFieldNames.Checked = True Then

@@ -339,7 +339,7 @@ Partial Public Class Form1
                         lvCSVFolderMappings.Items.Clear()
                     End If
                     WriteLog(bolLog, "Extracting unique metadata values " & cboFolderMetadataField.Text & " from CSV file " & txtCSVImportFile.Text)
-                    Using st As New Microsoft.VisualBasic.FileIO.TextFieldParser(txtCSVImportFile.Text, System.Text.Encoding.UTF7)
+                    Using st As New Microsoft.VisualBasic.FileIO.TextFieldParser(txtCSVImportFile.Text, System.Text.Encoding.UTF8)
                     If cboDelimiterImport.Text <> "" Then
                         delim = cboDelimiterImport.Text
                     End If

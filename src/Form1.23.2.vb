@@ -476,19 +476,19 @@ Partial Public Class Form1
                 'do field 1
                 If cboSearchField1.Text <> "" And txtSearchField1.Text <> "" Then
                     fieldMatch = fieldRegex.Match(cboSearchField1.Text)
-                    searchstring = searchstring & cs & fieldMatch.Value & "=" & txtSearchField1.Text
+                    searchstring = searchstring & cs & If(fieldMatch.Length > 0, fieldMatch.Value, cboSearchField1.Text) & "=" & txtSearchField1.Text
                 End If
 
                 'do field 2
                 If cboSearchField2.Text <> "" And txtSearchField2.Text <> "" Then
                     fieldMatch = fieldRegex.Match(cboSearchField2.Text)
-                    searchstring = searchstring & cs & fieldMatch.Value & "=" & txtSearchField2.Text
+                    searchstring = searchstring & cs & If(fieldMatch.Length > 0, fieldMatch.Value, cboSearchField2.Text) & "=" & txtSearchField2.Text
                 End If
 
                 'do field 3
                 If cboSearchField3.Text <> "" And txtSearchField3.Text <> "" Then
                     fieldMatch = fieldRegex.Match(cboSearchField3.Text)
-                    searchstring = searchstring & cs & fieldMatch.Value & "=" & txtSearchField3.Text
+                    searchstring = searchstring & cs & If(fieldMatch.Length > 0, fieldMatch.Value, cboSearchField3.Text) & "=" & txtSearchField3.Text
                 End If
             End If
 

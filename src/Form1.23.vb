@@ -208,22 +208,22 @@ Partial Public Class Form1
 
 							strMessage = GetCSVString(txtSearchField1.Text, strCSVLine, bolCSVSearchFound)
 							If strMessage <> "" Then
-								' In the CSV path, the parameter name is taken only from the
-								' parenthesised part of the combo text.
+								' As in the plain search, a field name with no parentheses is sent
+								' as the parameter name itself.
 								Matches = oRegEx.Match(cboSearchField1.Text)
-								strEndPoint = strEndPoint & "&" & Matches.Value.ToString & "=" & strMessage
+								strEndPoint = strEndPoint & "&" & If(Matches.Length > 0, Matches.Value.ToString, cboSearchField1.Text) & "=" & strMessage
 							End If
 
 							strMessage = GetCSVString(txtSearchField2.Text, strCSVLine, bolCSVSearchFound)
 							If strMessage <> "" Then
 								Matches = oRegEx.Match(cboSearchField2.Text)
-								strEndPoint = strEndPoint & "&" & Matches.Value.ToString & "=" & strMessage
+								strEndPoint = strEndPoint & "&" & If(Matches.Length > 0, Matches.Value.ToString, cboSearchField2.Text) & "=" & strMessage
 							End If
 
 							strMessage = GetCSVString(txtSearchField3.Text, strCSVLine, bolCSVSearchFound)
 							If strMessage <> "" Then
 								Matches = oRegEx.Match(cboSearchField3.Text)
-								strEndPoint = strEndPoint & "&" & Matches.Value.ToString & "=" & strMessage
+								strEndPoint = strEndPoint & "&" & If(Matches.Length > 0, Matches.Value.ToString, cboSearchField3.Text) & "=" & strMessage
 							End If
 
 							' A row is queried only when at least one search field came from its
@@ -414,17 +414,17 @@ Partial Public Class Form1
 
 				If cboSearchField1.Text <> "" And txtSearchField1.Text <> "" Then
 					Matches = oRegEx.Match(cboSearchField1.Text)
-					strField &= strDelimter & Matches.Value & "=" & txtSearchField1.Text
+					strField &= strDelimter & If(Matches.Length > 0, Matches.Value, cboSearchField1.Text) & "=" & txtSearchField1.Text
 				End If
 
 				If cboSearchField2.Text <> "" And txtSearchField2.Text <> "" Then
 					Matches = oRegEx.Match(cboSearchField2.Text)
-					strField &= strDelimter & Matches.Value & "=" & txtSearchField2.Text
+					strField &= strDelimter & If(Matches.Length > 0, Matches.Value, cboSearchField2.Text) & "=" & txtSearchField2.Text
 				End If
 
 				If cboSearchField3.Text <> "" And txtSearchField3.Text <> "" Then
 					Matches = oRegEx.Match(cboSearchField3.Text)
-					strField &= strDelimter & Matches.Value & "=" & txtSearchField3.Text
+					strField &= strDelimter & If(Matches.Length > 0, Matches.Value, cboSearchField3.Text) & "=" & txtSearchField3.Text
 				End If
 
 			End If

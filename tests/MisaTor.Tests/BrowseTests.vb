@@ -102,17 +102,21 @@ Public Class BrowseTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub SearchFromACsvFileOfClientIds()
+    <Theory>
+    <InlineData("Client (custom1)")>
+    <InlineData("custom1")>
+    Public Sub SearchFromACsvFileOfClientIds(field As String)
         Dim csv = Path.GetTempFileName()
         File.WriteAllText(csv, "ACTIVE,1000" & vbCrLf & "ARCHIVE,3000" & vbCrLf & "ACTIVE,1000" & vbCrLf)
         Using server As New WorkServer(), t As New TestForm()
             t.Connect(server)
             t.Form.txtCSVFile.Text = csv   ' as btnCSVFile's dialog sets it
-            t.Form.cboSearchField1.Text = "Client (custom1)"
+            t.Form.cboSearchField1.Text = field
             t.Form.txtSearchField1.Text = "%csv2"
             Search(t, "%csv1", "")
             Assert.Equal({"ACTIVE!100", "ACTIVE!110", "ARCHIVE!500"}, t.Form.tvSearch.Nodes.Cast(Of TreeNode).Select(Function(x) CStr(x.Tag)))
+            t.Form.btnAddSearchToMarked.PerformClick()
+            Assert.Equal("database=%csv1~csvfile=" & csv & "~custom1=%csv2", CStr(t.Form.lvMarkedForExport.Items(0).Tag))
         End Using
         File.Delete(csv)
     End Sub
